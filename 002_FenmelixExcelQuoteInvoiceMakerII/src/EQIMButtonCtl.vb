@@ -1,4 +1,3 @@
-Imports ACT = Act.UI
 Imports Fenmelix.ACTExpoTools
 Imports System.ComponentModel
 Imports System.ComponentModel.Design

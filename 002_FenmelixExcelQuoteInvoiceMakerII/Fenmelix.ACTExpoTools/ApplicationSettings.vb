@@ -52,6 +52,15 @@ Public Class ApplicationSettings
     End Function
 
     ''' <summary>
+    ''' Keeps the setting's value in the user's settings.
+    ''' </summary>
+    Public Sub SaveSetting(ByVal setting As StringSetting, ByVal value As String)
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(_KeyPath)
+            key.SetValue(setting.Key, value)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The names of the settings kept in any location, each once.
     ''' </summary>
     Public Function GetSettingNames() As String()

@@ -12,5 +12,6 @@ Module modAddon
     ' Create Setting objects at application level
 
     Friend TEMPLATE_FOLDER As New ApplicationSettings.StringSetting("DefaultTemplateLocation", ThisAddon.DataFolder & "\Templates")
+    Friend DEFAULT_FILE_FORMAT As New ApplicationSettings.StringSetting("DefaultFileFormat", "xlsx")
 
 End Module

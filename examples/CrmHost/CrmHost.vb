@@ -57,7 +57,8 @@ Module CrmHost
     Private Sub LoadPlugins(ByVal app As ActApplication)
         Dim folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Plugins")
         If Not Directory.Exists(folder) Then Return
-        For Each file As String In Directory.GetFiles(folder, "*.dll")
+        For Each file As String In Directory.GetFiles(folder)
+            If Not file.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) Then Continue For
             For Each pluginType As Type In Assembly.LoadFrom(file).GetExportedTypes()
                 If GetType(IPlugin).IsAssignableFrom(pluginType) AndAlso Not pluginType.IsAbstract Then
                     CType(Activator.CreateInstance(pluginType), IPlugin).OnLoad(app)

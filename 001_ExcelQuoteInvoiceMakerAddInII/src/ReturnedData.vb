@@ -48,7 +48,7 @@ Public Class ReturnedData
 
     Public Shared Function GetReturnedData(ByVal stringValue As String) As ReturnedData
         Dim aReturn As New ReturnedData
-        Dim aArray() As String = Split(stringValue, ",")
+        Dim aArray() As String = Split(stringValue, "^")
         ' Fields are read by position; fewer than eight parts throws IndexOutOfRangeException.
         aReturn.ReturnType = CInt(aArray(0))
         aReturn.MainSourceRecordType = CInt(aArray(1))

@@ -17,6 +17,16 @@ namespace Microsoft.Office.Interop.Excel
 
         public event AppEvents_WorkbookAfterSaveEventHandler WorkbookAfterSave;
 
+        public string Name
+        {
+            get { return "Microsoft Excel"; }
+        }
+
+        public string Version
+        {
+            get { return "16.0"; }
+        }
+
         public bool Visible { get; set; }
 
         public Workbooks Workbooks

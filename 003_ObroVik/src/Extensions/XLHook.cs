@@ -552,6 +552,40 @@ namespace ObroVik.Extensions
       set { excel2Refresh = value; }
     }
 
+    internal bool UseChildActivate
+    {
+      get { return useChildActivate; }
+      set { useChildActivate = value; }
+    }
+
+    /// <summary>
+    /// WM_MOUSEACTIVATE of a clicked window: before the window handles it (fromRetHook false) the
+    /// add-in form under the click is noted; after it (true) Excel has activated its own window and
+    /// taken the focus, so the form is asked to focus the clicked control again. This is done for a
+    /// form that did not hold the focus, or for any when UseChildActivate is set.
+    /// </summary>
+    internal void MouseActivate(IntPtr hWnd, bool fromRetHook)
+    {
+      if (!fromRetHook)
+      {
+        // The message climbs to the parents of the clicked window; the first (innermost) one counts.
+        if (activatingControl == IntPtr.Zero && Utils.IsObdelixFormHandle(hWnd, ref activatingForm))
+          activatingControl = hWnd;
+      }
+      else if (hWnd == activatingControl)
+      {
+        if (useChildActivate || FocusedForm != activatingForm)
+          SubclassMessages.msgObdelixCommand.PostMessage(activatingForm, (IntPtr)OBDELIXForm.CommandControlKeyPress, hWnd);
+        ResetActiveForm();
+      }
+    }
+
+    internal void ResetActiveForm()
+    {
+      activatingForm = IntPtr.Zero;
+      activatingControl = IntPtr.Zero;
+    }
+
     #endregion
 
     #region Fields
@@ -562,6 +596,9 @@ namespace ObroVik.Extensions
     /// </summary>
     private IntPtr refreshingWindow = IntPtr.Zero;
     private bool excel2Refresh = false;
+    private bool useChildActivate = false;
+    private IntPtr activatingForm = IntPtr.Zero;
+    private IntPtr activatingControl = IntPtr.Zero;
 
     private IntPtr receiverHandle = IntPtr.Zero;
 

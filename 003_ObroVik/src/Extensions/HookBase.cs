@@ -175,22 +175,22 @@ namespace ObroVik.Extensions
 	}
 	#endregion OBDELIXCustomHostHook
 
-	#region OBDELIXMessageHook
+	#region OBDELIXThreadHook
 	/// <summary>
-	/// WH_CALLWNDPROC hook of the current thread: DefaultHandler sees every message sent to a
-	/// window of the thread before the window gets it.
+	/// A Windows hook of the current thread: installed when created, removed by Dispose. OnHookAction
+	/// sees each action of the hook and returns true to keep it from the next hooks and the host.
 	/// </summary>
-	internal abstract class OBDELIXMessageHook
+	internal abstract class OBDELIXThreadHook
 	{
 		#region Fields
 		private IntPtr fHook = IntPtr.Zero;
 		private WindowsAPI.HookProc fHookProc = null;
 		#endregion Fields
 
-		protected OBDELIXMessageHook()
+		protected OBDELIXThreadHook(int hookType)
 		{
 			fHookProc = new WindowsAPI.HookProc(HookProc);
-			fHook = WindowsAPI.SetWindowsHookEx(WindowsAPI.WH_CALLWNDPROC, fHookProc, IntPtr.Zero, WindowsAPI.GetCurrentThreadId());
+			fHook = WindowsAPI.SetWindowsHookEx(hookType, fHookProc, IntPtr.Zero, WindowsAPI.GetCurrentThreadId());
 		}
 
 		private IntPtr HookProc(int code, IntPtr wParam, IntPtr lParam)
@@ -199,19 +199,18 @@ namespace ObroVik.Extensions
 			{
 				try
 				{
-					WindowsAPI.CWPSTRUCT msg = (WindowsAPI.CWPSTRUCT)Marshal.PtrToStructure(lParam, typeof(WindowsAPI.CWPSTRUCT));
-					// wParam is non-zero when the message was sent by the current thread.
-					DefaultHandler(wParam != IntPtr.Zero, ref msg);
+					if (OnHookAction(wParam, lParam))
+						return (IntPtr)1;
 				}
 				catch (Exception e)
 				{
-					ExceptionManager.ProcessError(e, this, "OBDELIXMessageHook.HookProc");
+					ExceptionManager.ProcessError(e, this, GetType().Name + ".HookProc");
 				}
 			}
 			return WindowsAPI.CallNextHookEx(fHook, code, wParam, lParam);
 		}
 
-		protected abstract void DefaultHandler(bool currentThread, ref WindowsAPI.CWPSTRUCT msg);
+		protected abstract bool OnHookAction(IntPtr wParam, IntPtr lParam);
 
 		public virtual void Dispose()
 		{
@@ -222,6 +221,29 @@ namespace ObroVik.Extensions
 			}
 		}
 	}
+	#endregion OBDELIXThreadHook
+
+	#region OBDELIXMessageHook
+	/// <summary>
+	/// WH_CALLWNDPROC hook of the current thread: DefaultHandler sees every message sent to a
+	/// window of the thread before the window gets it.
+	/// </summary>
+	internal abstract class OBDELIXMessageHook : OBDELIXThreadHook
+	{
+		protected OBDELIXMessageHook() : base(WindowsAPI.WH_CALLWNDPROC)
+		{
+		}
+
+		protected override bool OnHookAction(IntPtr wParam, IntPtr lParam)
+		{
+			WindowsAPI.CWPSTRUCT msg = (WindowsAPI.CWPSTRUCT)Marshal.PtrToStructure(lParam, typeof(WindowsAPI.CWPSTRUCT));
+			// wParam is non-zero when the message was sent by the current thread.
+			DefaultHandler(wParam != IntPtr.Zero, ref msg);
+			return false;
+		}
+
+		protected abstract void DefaultHandler(bool currentThread, ref WindowsAPI.CWPSTRUCT msg);
+	}
 	#endregion OBDELIXMessageHook
 
 	#region OBDELIXMessageRetHook
@@ -229,46 +251,20 @@ namespace ObroVik.Extensions
 	/// WH_CALLWNDPROCRET hook of the current thread: DefaultHandler sees every sent message after
 	/// the window handled it, with its result.
 	/// </summary>
-	internal abstract class OBDELIXMessageRetHook
+	internal abstract class OBDELIXMessageRetHook : OBDELIXThreadHook
 	{
-		#region Fields
-		private IntPtr fHook = IntPtr.Zero;
-		private WindowsAPI.HookProc fHookProc = null;
-		#endregion Fields
-
-		protected OBDELIXMessageRetHook()
+		protected OBDELIXMessageRetHook() : base(WindowsAPI.WH_CALLWNDPROCRET)
 		{
-			fHookProc = new WindowsAPI.HookProc(HookProc);
-			fHook = WindowsAPI.SetWindowsHookEx(WindowsAPI.WH_CALLWNDPROCRET, fHookProc, IntPtr.Zero, WindowsAPI.GetCurrentThreadId());
 		}
 
-		private IntPtr HookProc(int code, IntPtr wParam, IntPtr lParam)
+		protected override bool OnHookAction(IntPtr wParam, IntPtr lParam)
 		{
-			if (code == WindowsAPI.HC_ACTION)
-			{
-				try
-				{
-					WindowsAPI.CWPRETSTRUCT msg = (WindowsAPI.CWPRETSTRUCT)Marshal.PtrToStructure(lParam, typeof(WindowsAPI.CWPRETSTRUCT));
-					DefaultHandler(wParam, ref msg);
-				}
-				catch (Exception e)
-				{
-					ExceptionManager.ProcessError(e, this, "OBDELIXMessageRetHook.HookProc");
-				}
-			}
-			return WindowsAPI.CallNextHookEx(fHook, code, wParam, lParam);
+			WindowsAPI.CWPRETSTRUCT msg = (WindowsAPI.CWPRETSTRUCT)Marshal.PtrToStructure(lParam, typeof(WindowsAPI.CWPRETSTRUCT));
+			DefaultHandler(wParam, ref msg);
+			return false;
 		}
 
 		protected abstract void DefaultHandler(IntPtr wParam, ref WindowsAPI.CWPRETSTRUCT msg);
-
-		public void Dispose()
-		{
-			if (fHook != IntPtr.Zero)
-			{
-				WindowsAPI.UnhookWindowsHookEx(fHook);
-				fHook = IntPtr.Zero;
-			}
-		}
 	}
 	#endregion OBDELIXMessageRetHook
 
@@ -277,7 +273,7 @@ namespace ObroVik.Extensions
 	/// WH_GETMESSAGE hook of the current thread: DefaultHandler sees every message the host's loop
 	/// takes from the queue and may change it before the host dispatches it.
 	/// </summary>
-	internal class OBDELIXGetMessageHook
+	internal class OBDELIXGetMessageHook : OBDELIXThreadHook
 	{
 		#region Constants
 		private const int WM_NULL = 0;
@@ -286,36 +282,22 @@ namespace ObroVik.Extensions
 
 		#region Fields
 		protected OBDELIXCustomHostHook fParent = null;
-		private IntPtr fHook = IntPtr.Zero;
-		private WindowsAPI.HookProc fHookProc = null;
 		private bool fRemoved = false;
 		#endregion Fields
 
-		internal OBDELIXGetMessageHook()
+		internal OBDELIXGetMessageHook() : base(WindowsAPI.WH_GETMESSAGE)
 		{
-			fHookProc = new WindowsAPI.HookProc(HookProc);
-			fHook = WindowsAPI.SetWindowsHookEx(WindowsAPI.WH_GETMESSAGE, fHookProc, IntPtr.Zero, WindowsAPI.GetCurrentThreadId());
 		}
 
-		private IntPtr HookProc(int code, IntPtr wParam, IntPtr lParam)
+		protected override bool OnHookAction(IntPtr wParam, IntPtr lParam)
 		{
-			if (code == WindowsAPI.HC_ACTION)
-			{
-				try
-				{
-					WindowsAPI.MSGClass msg = new WindowsAPI.MSGClass();
-					Marshal.PtrToStructure(lParam, msg);
-					// A message only peeked at stays in the queue and comes again when it is removed.
-					fRemoved = ((int)wParam & PM_REMOVE) != 0;
-					DefaultHandler(ref msg);
-					Marshal.StructureToPtr(msg, lParam, false);
-				}
-				catch (Exception e)
-				{
-					ExceptionManager.ProcessError(e, this, "OBDELIXGetMessageHook.HookProc");
-				}
-			}
-			return WindowsAPI.CallNextHookEx(fHook, code, wParam, lParam);
+			WindowsAPI.MSGClass msg = new WindowsAPI.MSGClass();
+			Marshal.PtrToStructure(lParam, msg);
+			// A message only peeked at stays in the queue and comes again when it is removed.
+			fRemoved = ((int)wParam & PM_REMOVE) != 0;
+			DefaultHandler(ref msg);
+			Marshal.StructureToPtr(msg, lParam, false);
+			return false;
 		}
 
 		/// <summary>
@@ -335,15 +317,6 @@ namespace ObroVik.Extensions
 					msg.message = WM_NULL;
 			}
 		}
-
-		public void Dispose()
-		{
-			if (fHook != IntPtr.Zero)
-			{
-				WindowsAPI.UnhookWindowsHookEx(fHook);
-				fHook = IntPtr.Zero;
-			}
-		}
 	}
 	#endregion OBDELIXGetMessageHook
 
@@ -354,7 +327,7 @@ namespace ObroVik.Extensions
 	/// these keys (the ones that type no character) are handed to the focused control directly and
 	/// kept from the host. Character keys go the normal way.
 	/// </summary>
-	internal class OBDELIXKeyboardHook
+	internal class OBDELIXKeyboardHook : OBDELIXThreadHook
 	{
 		#region Constants
 		private const int WM_KEYDOWN = 0x100, WM_KEYUP = 0x101;
@@ -362,31 +335,15 @@ namespace ObroVik.Extensions
 
 		#region Fields
 		protected OBDELIXCustomHostHook fParent = null;
-		private IntPtr fHook = IntPtr.Zero;
-		private WindowsAPI.HookProc fHookProc = null;
 		#endregion Fields
 
-		internal OBDELIXKeyboardHook()
+		internal OBDELIXKeyboardHook() : base(WindowsAPI.WH_KEYBOARD)
 		{
-			fHookProc = new WindowsAPI.HookProc(HookProc);
-			fHook = WindowsAPI.SetWindowsHookEx(WindowsAPI.WH_KEYBOARD, fHookProc, IntPtr.Zero, WindowsAPI.GetCurrentThreadId());
 		}
 
-		private IntPtr HookProc(int code, IntPtr wParam, IntPtr lParam)
+		protected override bool OnHookAction(IntPtr wParam, IntPtr lParam)
 		{
-			if (code == WindowsAPI.HC_ACTION)
-			{
-				try
-				{
-					if (DefaultHandler(wParam, lParam))
-						return (IntPtr)1;
-				}
-				catch (Exception e)
-				{
-					ExceptionManager.ProcessError(e, this, "OBDELIXKeyboardHook.HookProc");
-				}
-			}
-			return WindowsAPI.CallNextHookEx(fHook, code, wParam, lParam);
+			return DefaultHandler(wParam, lParam);
 		}
 
 		/// <summary>
@@ -410,15 +367,6 @@ namespace ObroVik.Extensions
 			if (control == null || control.PreProcessControlMessage(ref m) != PreProcessControlState.MessageProcessed)
 				WindowsAPI.SendMessage(focus, msg, wParam, lParam);
 			return true;
-		}
-
-		public void Dispose()
-		{
-			if (fHook != IntPtr.Zero)
-			{
-				WindowsAPI.UnhookWindowsHookEx(fHook);
-				fHook = IntPtr.Zero;
-			}
 		}
 	}
 	#endregion OBDELIXKeyboardHook

@@ -168,11 +168,6 @@ namespace ObroVik.Extensions
 		private const int ReplyDone = 0x4D;
 		private delegate IntPtr WindowProcDelegate(IntPtr hWnd, int msg, IntPtr wParam, IntPtr lParam);
 
-		[DllImport("user32.dll", EntryPoint = "SetWindowLongW")]
-		private static extern IntPtr SetWindowLong32(IntPtr hWnd, int index, IntPtr newLong);
-		[DllImport("user32.dll", EntryPoint = "SetWindowLongPtrW")]
-		private static extern IntPtr SetWindowLongPtr64(IntPtr hWnd, int index, IntPtr newLong);
-
 		// Procedures that could not be unhooked stay referenced, so the host never calls a
 		// collected delegate.
 		private static List<WindowProcDelegate> fKeptProcs = new List<WindowProcDelegate>();
@@ -201,7 +196,7 @@ namespace ObroVik.Extensions
 			{
 				fWindowProc = new WindowProcDelegate(WindowProc);
 				fWindowProcPtr = Marshal.GetFunctionPointerForDelegate(fWindowProc);
-				fOldWindowProc = SetWindowProc(fHandle, fWindowProcPtr);
+				fOldWindowProc = WindowsAPI.SetWindowLongCheckUnicode(fHandle, WindowsAPI.GWL_WNDPROC, fWindowProcPtr);
 			}
 		}
 
@@ -213,7 +208,7 @@ namespace ObroVik.Extensions
 			// Only the last subclass can be taken off; otherwise this one stays and passes
 			// every message on.
 			if (WindowsAPI.GetWindowLongCheckUnicode(fHandle, WindowsAPI.GWL_WNDPROC) == fWindowProcPtr)
-				SetWindowProc(fHandle, fOldWindowProc);
+				WindowsAPI.SetWindowLongCheckUnicode(fHandle, WindowsAPI.GWL_WNDPROC, fOldWindowProc);
 			else
 				fKeptProcs.Add(fWindowProc);
 			if (fHostPosKnown && WindowsAPI.IsWindow(fHandle))
@@ -234,13 +229,6 @@ namespace ObroVik.Extensions
 		internal IntPtr OldWindowProc
 		{
 			get { return fOldWindowProc; }
-		}
-
-		private static IntPtr SetWindowProc(IntPtr hWnd, IntPtr proc)
-		{
-			if (IntPtr.Size == 8)
-				return SetWindowLongPtr64(hWnd, WindowsAPI.GWL_WNDPROC, proc);
-			return SetWindowLong32(hWnd, WindowsAPI.GWL_WNDPROC, proc);
 		}
 
 		/// <summary>
@@ -528,16 +516,9 @@ namespace ObroVik.Extensions
 			// 2007 and 2010 keep "Theme" (1 blue, 2 silver, 3 black); later versions "UI Theme".
 			string valueName = version < 15 ? "Theme" : "UI Theme";
 			int defaultValue = version == 12 ? 1 : version == 14 ? 2 : 0;
-			int value = defaultValue;
+			int value;
 			using (RegistryKey key = Registry.CurrentUser.OpenSubKey(string.Format(@"Software\Microsoft\Office\{0}.0\Common", version)))
-			{
-				if (key != null)
-				{
-					object data = key.GetValue(valueName);
-					if (data is int)
-						value = (int)data;
-				}
-			}
+				value = Utils.RegGetValue(key, valueName, defaultValue);
 			if (version < 15)
 			{
 				switch (value)

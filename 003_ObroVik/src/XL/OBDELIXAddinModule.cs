@@ -233,22 +233,25 @@ namespace ObroVik.XL
 
     #region Enumerators
 
-    internal class OBDELIXEnumConnectionPoints : IEnumConnectionPoints
+    /// <summary>
+    /// Enumerates an array from a position; the COM enumerators below give it their interfaces.
+    /// </summary>
+    internal class OBDELIXArrayEnumerator<T>
     {
-        private IConnectionPoint[] points;
-        private int index;
+        protected T[] items;
+        protected int index;
 
-        internal OBDELIXEnumConnectionPoints(IConnectionPoint[] points, int index)
+        internal OBDELIXArrayEnumerator(T[] items, int index)
         {
-            this.points = points;
+            this.items = items;
             this.index = index;
         }
 
-        public int Next(int celt, IConnectionPoint[] rgelt, IntPtr pceltFetched)
+        public int Next(int celt, T[] rgelt, IntPtr pceltFetched)
         {
             int fetched = 0;
-            while (fetched < celt && index < points.Length)
-                rgelt[fetched++] = points[index++];
+            while (fetched < celt && index < items.Length)
+                rgelt[fetched++] = items[index++];
             if (pceltFetched != IntPtr.Zero)
                 Marshal.WriteInt32(pceltFetched, fetched);
             return fetched == celt ? 0 : 1;
@@ -256,56 +259,37 @@ namespace ObroVik.XL
 
         public int Skip(int celt)
         {
-            index = Math.Min(index + celt, points.Length);
-            return index < points.Length ? 0 : 1;
+            index = Math.Min(index + celt, items.Length);
+            return index < items.Length ? 0 : 1;
         }
 
         public void Reset()
         {
             index = 0;
+        }
+    }
+
+    internal class OBDELIXEnumConnectionPoints : OBDELIXArrayEnumerator<IConnectionPoint>, IEnumConnectionPoints
+    {
+        internal OBDELIXEnumConnectionPoints(IConnectionPoint[] points, int index) : base(points, index)
+        {
         }
 
         public void Clone(out IEnumConnectionPoints ppenum)
         {
-            ppenum = new OBDELIXEnumConnectionPoints(points, index);
+            ppenum = new OBDELIXEnumConnectionPoints(items, index);
         }
     }
 
-    internal class OBDELIXEnumConnections : IEnumConnections
+    internal class OBDELIXEnumConnections : OBDELIXArrayEnumerator<CONNECTDATA>, IEnumConnections
     {
-        private CONNECTDATA[] connections;
-        private int index;
-
-        internal OBDELIXEnumConnections(CONNECTDATA[] connections, int index)
+        internal OBDELIXEnumConnections(CONNECTDATA[] connections, int index) : base(connections, index)
         {
-            this.connections = connections;
-            this.index = index;
-        }
-
-        public int Next(int celt, CONNECTDATA[] rgelt, IntPtr pceltFetched)
-        {
-            int fetched = 0;
-            while (fetched < celt && index < connections.Length)
-                rgelt[fetched++] = connections[index++];
-            if (pceltFetched != IntPtr.Zero)
-                Marshal.WriteInt32(pceltFetched, fetched);
-            return fetched == celt ? 0 : 1;
-        }
-
-        public int Skip(int celt)
-        {
-            index = Math.Min(index + celt, connections.Length);
-            return index < connections.Length ? 0 : 1;
-        }
-
-        public void Reset()
-        {
-            index = 0;
         }
 
         public void Clone(out IEnumConnections ppenum)
         {
-            ppenum = new OBDELIXEnumConnections(connections, index);
+            ppenum = new OBDELIXEnumConnections(items, index);
         }
     }
 

@@ -40,13 +40,9 @@ Public Class ApplicationSettings
     ''' The setting's value from the user's settings, else from the machine's, else its default.
     ''' </summary>
     Public Function GetSettingFromAllLocations(ByVal setting As StringSetting) As String
-        For Each hive As RegistryKey In New RegistryKey() {Registry.CurrentUser, Registry.LocalMachine}
-            Using key As RegistryKey = hive.OpenSubKey(_KeyPath)
-                If key IsNot Nothing Then
-                    Dim value As Object = key.GetValue(setting.Key)
-                    If value IsNot Nothing Then Return CStr(value)
-                End If
-            End Using
+        For Each key As RegistryKey In OpenLocations()
+            Dim value As Object = key.GetValue(setting.Key)
+            If value IsNot Nothing Then Return CStr(value)
         Next
         Return setting.DefaultValue
     End Function
@@ -65,16 +61,23 @@ Public Class ApplicationSettings
     ''' </summary>
     Public Function GetSettingNames() As String()
         Dim names As New List(Of String)
-        For Each hive As RegistryKey In New RegistryKey() {Registry.CurrentUser, Registry.LocalMachine}
-            Using key As RegistryKey = hive.OpenSubKey(_KeyPath)
-                If key IsNot Nothing Then
-                    For Each name As String In key.GetValueNames()
-                        If Not names.Contains(name) Then names.Add(name)
-                    Next
-                End If
-            End Using
+        For Each key As RegistryKey In OpenLocations()
+            For Each name As String In key.GetValueNames()
+                If Not names.Contains(name) Then names.Add(name)
+            Next
         Next
         Return names.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The settings key in the user's hive, then in the machine's; a hive without it is skipped.
+    ''' </summary>
+    Private Iterator Function OpenLocations() As IEnumerable(Of RegistryKey)
+        For Each hive As RegistryKey In New RegistryKey() {Registry.CurrentUser, Registry.LocalMachine}
+            Using key As RegistryKey = hive.OpenSubKey(_KeyPath)
+                If key IsNot Nothing Then Yield key
+            End Using
+        Next
     End Function
 
 End Class

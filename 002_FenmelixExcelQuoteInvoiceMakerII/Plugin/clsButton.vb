@@ -13,6 +13,7 @@ Public Class clsButton
     Private Shared ReadOnly ROW_SUFFIX As New Regex("^(.+)\.Row(\d+)$", RegexOptions.IgnoreCase)
 
     Private _Record As Entity
+    Private _MyRecord As Contact
     Private _LayoutType As ACTFunctions.TableType
     Private _AutoNumber As String
     Private _NextNumber As String
@@ -25,6 +26,7 @@ Public Class clsButton
     Public Sub Clicked(ByVal template As String, ByVal autoNumber As String, ByVal layoutType As ACTFunctions.TableType, ByVal useDefaultFileFormat As String)
         Dim actApp As Act.UI.ActApplication = New Plugin().ACTAPPL
         _Record = actApp.CurrentView.CurrentRecord
+        _MyRecord = actApp.ActFramework.CurrentUser
         _LayoutType = layoutType
         _AutoNumber = autoNumber
         _NextNumber = Nothing
@@ -34,7 +36,7 @@ Public Class clsButton
         For Each xlSheet As Excel.Worksheet In xlBook.Worksheets
             For Each xlCell As Excel.Range In xlSheet.UsedRange.Cells
                 Dim text As String = CStr(xlCell.Value)
-                If text IsNot Nothing AndAlso PLACEHOLDER.IsMatch(text) Then xlCell.Value = Merge(text, actApp.ActFramework.CurrentUser)
+                If text IsNot Nothing AndAlso PLACEHOLDER.IsMatch(text) Then xlCell.Value = Merge(text)
             Next
         Next
 
@@ -50,13 +52,13 @@ Public Class clsButton
     ''' <summary>
     ''' The cell's text with its placeholders replaced; a cell that is one placeholder takes the field's value itself.
     ''' </summary>
-    Private Function Merge(ByVal text As String, ByVal myRecord As Contact) As Object
+    Private Function Merge(ByVal text As String) As Object
         Dim whole As Match = PLACEHOLDER.Match(text)
-        If whole.Success AndAlso whole.Length = text.Length Then Return FieldValue(whole, myRecord)
-        Return PLACEHOLDER.Replace(text, Function(m) CStr(FieldValue(m, myRecord)))
+        If whole.Success AndAlso whole.Length = text.Length Then Return FieldValue(whole)
+        Return PLACEHOLDER.Replace(text, Function(m) CStr(FieldValue(m)))
     End Function
 
-    Private Function FieldValue(ByVal placeholder As Match, ByVal myRecord As Contact) As Object
+    Private Function FieldValue(ByVal placeholder As Match) As Object
         Dim field As String = placeholder.Groups(2).Value
         Select Case placeholder.Groups(1).Value.ToUpper()
             Case "C"
@@ -66,7 +68,7 @@ Public Class clsButton
             Case "G"
                 Return ValueOf(CurrentGroup(), field)
             Case "MY"
-                Return ValueOf(myRecord, field)
+                Return ValueOf(_MyRecord, field)
             Case "O", "P"
                 Dim row As Match = ROW_SUFFIX.Match(field)
                 If Not row.Success Then Return String.Empty

@@ -3,8 +3,8 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Does the spreadsheet host's part for the tests: connects AddinModule to the stand-in, opens the
-''' pane through the framework and answers the dialogs the code shows.
+''' Does the spreadsheet host's part for the tests: connects AddinModule to the stand-in and opens
+''' the pane through the framework.
 ''' </summary>
 Public Module AddinHost
 
@@ -46,35 +46,6 @@ Public Module AddinHost
 
     Public Function Cell(ByVal address As String) As Excel.Range
         Return AddinModule.CurrentInstance.ExcelApp.ActiveSheet.Range(address)
-    End Function
-
-    ''' <summary>
-    ''' Runs action while a timer on this thread hands each modal form it shows to handle once.
-    ''' </summary>
-    Public Sub OnDialog(ByVal handle As Action(Of Form), ByVal action As Action)
-        Dim handled As New HashSet(Of Form)
-        Using timer As New Timer With {.Interval = 20}
-            AddHandler timer.Tick, Sub()
-                                       For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                           If f.Modal AndAlso f.Visible AndAlso handled.Add(f) Then handle(f)
-                                       Next
-                                   End Sub
-            timer.Start()
-            action()
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' Answers the message boxes action shows with replies in turn, then with Cancel; returns their
-    ''' texts.
-    ''' </summary>
-    Public Function Answer(ByVal action As Action, ByVal ParamArray replies() As DialogResult) As List(Of String)
-        Dim texts As New List(Of String)
-        OnDialog(Sub(f)
-                     texts.Add(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
-                     f.DialogResult = If(texts.Count <= replies.Length, replies(texts.Count - 1), DialogResult.Cancel)
-                 End Sub, action)
-        Return texts
     End Function
 
 End Module

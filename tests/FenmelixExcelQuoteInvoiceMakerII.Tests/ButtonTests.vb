@@ -44,11 +44,10 @@ Public Class ButtonTests
         If Directory.Exists(PluginsFolder) Then Directory.Delete(PluginsFolder, True)
         Dim button As ExcelQuoteInvoiceMakerIIButton = OnLayout()
 
-        Using watcher As New DialogWatcher(Sub(dialog) dialog.Close())
-            Click(button)
-            Application.DoEvents()
-            Assert.False(watcher.Seen)
-        End Using
+        Assert.Empty(Answer(Sub()
+                                Click(button)
+                                Application.DoEvents()
+                            End Sub))
         Assert.Null(button.Plugin)
     End Sub
 
@@ -62,10 +61,7 @@ Public Class ButtonTests
         contact("Company") = "Northwind"
         Dim button As ExcelQuoteInvoiceMakerIIButton = OnLayout()
 
-        Using watcher As New DialogWatcher(Sub(dialog) dialog.Close())
-            Click(button)
-            Assert.Contains("Unable to create an instance of the button!", watcher.Texts)
-        End Using
+        Assert.Contains("Unable to create an instance of the button!", Answer(Sub() Click(button)))
         Assert.False(contact.IsDirty)
         Assert.Equal(2, attempts.GetValue(Nothing))
     End Sub

@@ -30,22 +30,31 @@ Public Class DesignerTests
         Return CType(_Host.CreateComponent(GetType(ExcelQuoteInvoiceMakerIIButton)), ExcelQuoteInvoiceMakerIIButton)
     End Function
 
-    Private Function RunVerb(ByVal button As ExcelQuoteInvoiceMakerIIButton, ByVal verbText As String, ByVal answer As Action(Of Form)) As DialogWatcher
-        Dim watcher As New DialogWatcher(answer)
+    Private Sub RunVerb(ByVal button As ExcelQuoteInvoiceMakerIIButton, ByVal verbText As String, ByVal answer As Action(Of Form))
         For Each verb As DesignerVerb In _Host.GetDesigner(button).Verbs
-            If verb.Text = verbText Then verb.Invoke()
+            If verb.Text = verbText Then OnDialog(answer, Sub() verb.Invoke())
         Next
-        watcher.Dispose()
-        Return watcher
+    End Sub
+
+    ''' <summary>
+    ''' All the controls of a dialog, nested ones included.
+    ''' </summary>
+    Private Shared Function AllControls(ByVal parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each child As Control In parent.Controls
+            found.Add(child)
+            found.AddRange(AllControls(child))
+        Next
+        Return found
     End Function
 
     ''' <summary>
     ''' Types the file's path into an open file dialog and opens it.
     ''' </summary>
     Private Shared Sub OpenFile(ByVal dialog As Form, ByVal fileName As String)
-        Dim boxes As List(Of Control) = DialogWatcher.AllControls(dialog).FindAll(Function(c) TypeOf c Is ComboBox AndAlso c.Text = String.Empty)
+        Dim boxes As List(Of Control) = AllControls(dialog).FindAll(Function(c) TypeOf c Is ComboBox AndAlso c.Text = String.Empty)
         boxes(0).Text = fileName
-        CType(DialogWatcher.AllControls(dialog).Find(Function(c) TypeOf c Is Windows.Forms.Button AndAlso c.Text = "Open"), Windows.Forms.Button).PerformClick()
+        CType(AllControls(dialog).Find(Function(c) TypeOf c Is Windows.Forms.Button AndAlso c.Text = "Open"), Windows.Forms.Button).PerformClick()
     End Sub
 
     <Fact>
@@ -57,14 +66,14 @@ Public Class DesignerTests
 
         Dim shown As List(Of String) = Nothing
         RunVerb(button, "Select Template...", Sub(dialog)
-                                                  shown = DialogWatcher.AllControls(dialog).ConvertAll(Function(c) c.Text)
+                                                  shown = AllControls(dialog).ConvertAll(Function(c) c.Text)
                                                   OpenFile(dialog, template)
                                               End Sub)
         Assert.Contains(Path.GetFileName(_Folder), shown)
         Assert.Equal(template, button.Template)
 
         RunVerb(button, "Select Template...", Sub(dialog)
-                                                  shown = DialogWatcher.AllControls(dialog).ConvertAll(Function(c) c.Text)
+                                                  shown = AllControls(dialog).ConvertAll(Function(c) c.Text)
                                                   dialog.Close()
                                               End Sub)
         Assert.Contains("Excel Files (*.xlsx;*.xlsm)", shown)
@@ -82,7 +91,7 @@ Public Class DesignerTests
 
         Dim selected As Object = Nothing
         RunVerb(button, "Select AutoNumber...", Sub(dialog)
-                                                    Dim list As ListBox = CType(DialogWatcher.AllControls(dialog).Find(Function(c) TypeOf c Is ListBox), ListBox)
+                                                    Dim list As ListBox = CType(AllControls(dialog).Find(Function(c) TypeOf c Is ListBox), ListBox)
                                                     selected = list.SelectedItem
                                                     list.SelectedItem = "Quotes"
                                                     dialog.AcceptButton.PerformClick()

@@ -7,7 +7,7 @@ Imports Fenmelix.ExcelQuoteInvoiceMakerII.Button.Component
 ''' <summary>
 ''' Does the CRM's part and no more: an application with a current record, the plugins of the Plugins
 ''' folder loaded and handed the application, and a layout carrying the button.
-''' Arguments: template [autonumber [Opportunity]].
+''' Arguments: template [autonumber [layout [UseDefaultFileFormat]]], layout Opportunity for an opportunity layout, else a contact one.
 ''' </summary>
 Module CrmHost
 
@@ -47,6 +47,7 @@ Module CrmHost
         Dim button As New ExcelQuoteInvoiceMakerIIButton With {.ButtonText = "Run template", .Location = New Drawing.Point(12, 12), .Size = New Drawing.Size(160, 32)}
         If args.Length > 0 Then button.Template = args(0)
         If args.Length > 1 Then button.AutoNumber = args(1)
+        If args.Length > 3 AndAlso args(3) = "UseDefaultFileFormat" Then button.UseDefaultFileFormat = True
         layout.Controls.Add(button)
         Application.Run(layout)
     End Sub

@@ -77,12 +77,13 @@ Public Class MergeFieldTaskPaneEQIM
                                 rngCell.Value = GetValueToDisplay()
                             Case Windows.Forms.DialogResult.No
                                 ' A single space is put between the old text and the placeholder
-                                ' unless the existing text starts with one.
-                                If rngCell.Value.ToString().Substring(0, 1) <> " " Then
+                                ' unless the existing text ends with one.
+                                If Not rngCell.Value.ToString().EndsWith(" ") Then
                                     strSpace = " "
                                 End If
                                 rngCell.Value = rngCell.Value & strSpace & GetValueToDisplay()
                             Case Windows.Forms.DialogResult.Cancel
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCell)
                                 Exit Sub
                         End Select
                     End If
@@ -99,6 +100,7 @@ Public Class MergeFieldTaskPaneEQIM
                                 End If
                             Next
                         Else
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCell)
                             Exit Sub
                         End If
                     End If
@@ -129,6 +131,7 @@ Public Class MergeFieldTaskPaneEQIM
                     ' cell already maps this field.
                     If ExistsName(sNewName) Then ' take out to allow duplicates
                         MessageBox.Show("Another cell is already mapped to this field!", "Excel Quote-Invoice Maker II", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCell)
                         Exit Sub
                     Else
                         ' Assigning Range.Name creates a workbook-level name that refers to this
@@ -160,6 +163,7 @@ Public Class MergeFieldTaskPaneEQIM
                 rngCell.Offset(1, 0).Activate()
                 ' rngCell is re-read so that moving right starts from the new cell. With both
                 ' boxes checked the selection moves diagonally.
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(rngCell)
                 rngCell = ExcelApp.ActiveCell
             End If
 
@@ -237,6 +241,7 @@ Public Class MergeFieldTaskPaneEQIM
         rbVariables.Enabled = cboType.SelectedIndex = 0
         chkComment.Visible = (cboType.SelectedIndex = 1)
         If cboType.SelectedIndex = 1 Then rbContactField.Enabled = True
+        If cboType.SelectedIndex = 1 AndAlso (rbMyRecordField.Checked OrElse rbProductField.Checked OrElse rbVariables.Checked) Then rbContactField.Checked = True
     End Sub
 
     Private Function GetValueToDisplay() As Object
@@ -344,12 +349,9 @@ Public Class MergeFieldTaskPaneEQIM
                     If aryAllNames(i).ToString.StartsWith("ACT_", StringComparison.Ordinal) Then
                         ' RefersToRange throws when a name no longer points at a range. The catch
                         ' below deletes such names.
-                        If sNames.Item(aryAllNames(i)).RefersToRange.Address = cell.Address Then
-                            If Not bInvalidatedByAddinUnload Then
-                                listRetVal.Add(aryAllNames(i))
-                            Else
-                                bInvalidatedByAddinUnload = False
-                            End If
+                        If sNames.Item(aryAllNames(i)).RefersToRange.Address = cell.Address AndAlso sNames.Item(aryAllNames(i)).RefersToRange.Worksheet.Name = cell.Worksheet.Name Then
+                            listRetVal.Add(aryAllNames(i))
+                            bInvalidatedByAddinUnload = False
                         End If
                     End If
                 Catch ex As Exception

@@ -63,6 +63,7 @@ namespace Microsoft.Office.Interop.Excel
         object Value { get; set; }
         object Name { get; set; }
         string Address { get; }
+        Worksheet Worksheet { get; }
         Range Cells { get; }
         Range this[object RowIndex, object ColumnIndex] { get; }
         Comment Comment { get; }

@@ -67,6 +67,11 @@ namespace Microsoft.Office.Interop.Excel
             }
         }
 
+        public Worksheet Worksheet
+        {
+            get { return new XlWorksheet(wb, range.Worksheet); }
+        }
+
         public Range Cells
         {
             get { return new XlRange(wb, range); }

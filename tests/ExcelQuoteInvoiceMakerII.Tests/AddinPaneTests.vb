@@ -53,6 +53,10 @@ Public Class AddinPaneTests
         Assert.False(Ctl(Of CheckBox)(pane, "chkComment").Visible)
         Ctl(Of RadioButton)(pane, "rbVariables").Checked = True
         Assert.Equal({"Today's Date", "AutoNumber"}, Fields.Items.Cast(Of String))
+        ' Excel -> ACT! has no variables, so the contact fields take their place.
+        combo.SelectedIndex = 1
+        Assert.True(Ctl(Of RadioButton)(pane, "rbContactField").Checked)
+        Assert.Equal("Company", Fields.Items(0))
     End Sub
 
     <Fact>
@@ -130,6 +134,22 @@ Public Class AddinPaneTests
         Assert.Equal({"ACT_O_Stage"}, Names())
         Assert.Equal({"Another cell is already mapped to this field!"}, Insert("rbOppField", "Stage", "B4", DialogResult.OK))
         Assert.Equal({"ACT_O_Stage"}, Names())
+    End Sub
+
+    <Fact>
+    Public Sub ExcelToActSameAddressOnAnotherSheetIsAnotherCell()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "TwoSheets.xlsx")
+        Using book As New ClosedXML.Excel.XLWorkbook
+            book.AddWorksheet("Sheet1")
+            book.AddWorksheet("Sheet2")
+            book.SaveAs(file)
+        End Using
+        Dim workbook As Excel.Workbook = AddinModule.CurrentInstance.ExcelApp.Workbooks.Open(file)
+        Ctl(Of ComboBox)(pane, "cboType").SelectedIndex = 1
+        Insert("rbCompany", "Phone", "B3")
+        CType(workbook.Worksheets("Sheet2"), Excel.Worksheet).Range("A1").Activate()
+        Assert.Empty(Insert("rbOppField", "Stage", "B3"))
+        Assert.Equal({"ACT_O_Stage", "ACT_Y_Phone"}, Names().OrderBy(Function(n) n))
     End Sub
 
 End Class

@@ -42,7 +42,8 @@ Public Class ExcelQuoteInvoiceMakerIIButton
 #Region " Events "
 
     Public Sub New()
-        ' --> Make sure that code is not running in design mode
+        ' --> Make sure that code is not running in design mode (the site is set only after the
+        ' constructor, so the click checks again)
         If Not Me.DesignMode Then
 
             AddHandler Button1.Click, AddressOf Button_Click
@@ -51,12 +52,12 @@ Public Class ExcelQuoteInvoiceMakerIIButton
     End Sub
 
     ''' <summary>
-    ''' Does nothing when the plugin file is absent. A failing CreateInstance only leaves ObjButton
-    ''' empty. Saving the current record and trying once more is the only retry before the error
-    ''' message.
+    ''' Does nothing when the plugin file is absent or in design mode. A failing CreateInstance only
+    ''' leaves ObjButton empty. Saving the current record and trying once more is the only retry
+    ''' before the error message.
     ''' </summary>
     Public Sub Button_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        If Plugin IsNot Nothing Then
+        If Plugin IsNot Nothing AndAlso Not Me.DesignMode Then
             ' The plugin is indeed present
             ' We try to create an instance of this complex object
             Dim ObjButton As Object = Nothing

@@ -67,6 +67,12 @@ namespace ObroVik.Tests
                 manager.Items.Clear();
                 Assert.Equal(0, manager.Items.Count);
                 Assert.True(a.disposed && b.disposed);
+
+                // Items that a copy took over leave the original too when it is cleared.
+                manager.Items.Add(new OBDELIXExcelTaskPanesCollectionItem());
+                OBDELIXExcelTaskPanesCollection other = manager.Items.Copy();
+                manager.Items.Clear();
+                Assert.Equal(0, manager.Items.Count + other.Count);
             }
         }
 

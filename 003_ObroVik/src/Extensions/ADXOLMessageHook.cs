@@ -253,6 +253,7 @@ namespace ObroVik.Extensions
 			IntPtr ptrOBDELIXForm = IntPtr.Zero;
 
 			WindowsAPI.WINDOWPOS wPos;
+			this.ProcessWatchObjects(msg.hWnd, msg.message, msg.wParam, msg.lParam);
 			switch (msg.message)
 			{
 				case (int)OBDELIXWindowsMessageID.WM_DESTROY:

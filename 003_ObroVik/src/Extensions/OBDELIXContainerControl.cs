@@ -156,8 +156,8 @@ namespace ObroVik.Extensions
 						// index before the immediate repaint.
 						fMainParts.Bounds = fMainParts.fBounds;
 						CanvasChanged();
-						Graphics g = Graphics.FromHwnd(Handle);
-						OnPaint(new PaintEventArgs(g, new Rectangle()));
+						using (Graphics g = Graphics.FromHwnd(Handle))
+							OnPaint(new PaintEventArgs(g, new Rectangle()));
 					}
 				}
 			}
@@ -295,7 +295,11 @@ namespace ObroVik.Extensions
 			{
 				// Read once from the screen DC and cached. Zero means not yet read.
 				if (fPixelsPerInch == 0)
-					fPixelsPerInch = WindowsAPI.GetDeviceCaps(WindowsAPI.GetDC(Handle), LOGPIXELSY);
+				{
+					IntPtr dc = WindowsAPI.GetDC(Handle);
+					fPixelsPerInch = WindowsAPI.GetDeviceCaps(dc, LOGPIXELSY);
+					WindowsAPI.ReleaseDC(Handle, dc);
+				}
 				return fPixelsPerInch;
 			}
 		}
@@ -1763,7 +1767,7 @@ namespace ObroVik.Extensions
 							// The right-hand pane is anchored to the right edge of the main window
 							// after its final width, including margins, is known.
 							ScreenPos.x = fAppWindow.MainPos.x + fAppWindow.MainPos.cx - ScreenPos.cx;
-							fAppWindow.ScreenPos.cx -= ScreenPos.cx;
+							fAppWindow.ScreenPos.cx -= ScreenPos.cx * Convert.ToByte(!mainIsVisible);
 							break;
 						case OBDELIXWindowLayout.Top	:
 							ScreenPos.cy = UserHeight + SplitterMove.Y;
@@ -2119,8 +2123,9 @@ namespace ObroVik.Extensions
 				// pt is passed as a single 64-bit value. Bits 16 to 31 become the first argument
 				// and bits 0 to 15 the second; higher bits are dropped.
 				dragOverParams.pt = WindowsAPI.GetApiPoint((int)((pt & 0xFFFF0000) >> 16) , (int)(pt & 0xFFFF));
-				// GetIUnknownForObject adds a COM reference to the data object.
+				// GetIUnknownForObject adds a COM reference to the data object, released here.
 				dragOverParams.DataObject = Marshal.GetIUnknownForObject(dropObject);
+				Marshal.Release(dragOverParams.DataObject);
 			}
 			return 0;
 		}
@@ -2350,12 +2355,10 @@ namespace ObroVik.Extensions
 						Marshal.FreeHGlobal(param);
 					}
 				}
-				// Releases the IUnknown reference and the runtime wrapper taken above, in both the
-				// success path and the no-reply path.
+				// Releases the IUnknown reference taken above, in both the success path and the
+				// no-reply path; the runtime wrapper belongs to the drag data.
 				if (dragOverParams.DataObject != IntPtr.Zero)
 					Marshal.Release(dragOverParams.DataObject);
-				if (innerData != null)
-					Marshal.ReleaseComObject(innerData);
 			}
 		}
 

@@ -166,9 +166,8 @@ namespace ObroVik.Extensions
 					Visible = false;
 				if (retFirst || retSecond)
 				{
-					// A move message goes out only when both x and y change; moving along one axis
-					// alone only updates the stored position.
-					if ((position.x != wPos.x) && (position.y != wPos.y))
+					// A move message goes out when x or y changes.
+					if ((position.x != wPos.x) || (position.y != wPos.y))
 					{
 						if (this.Visible && (wPos.cx > 0) && (wPos.cy > 0))
 							this.DoMoveMessage();

@@ -412,14 +412,16 @@ namespace ObroVik.XL
         /// </summary>
         public new void Clear()
         {
-            // Items are disposed one at a time at run time; each Dispose removes the item from the
-            // list, which is what lets this loop end. At design time, or without an owner, items
-            // are only unlinked and not disposed.
+            // Items are disposed one at a time at run time, and each leaves the list, also one
+            // linked to another collection (after Copy) or already disposed. At design time, or
+            // without an owner, items are only unlinked and not disposed.
             if (this.Owner != null && !this.Owner.DesignModeInternal)
             {
                 while (this.List.Count > 0)
                 {
-                    this[0].Dispose();
+                    OBDELIXExcelTaskPanesCollectionItem item = this[0];
+                    item.Dispose();
+                    this.Remove(item);
                 } 
             }
             

@@ -356,9 +356,8 @@ namespace ObroVik.XL {
 
       RegistryKey regVer = null;
       try {
-        // If the Excel.Application key is missing, the first OpenSubKey returns null and the
-        // chained call throws. That lands in the catch block and leaves regVer null.
-        regVer = Registry.ClassesRoot.OpenSubKey("Excel.Application", false).OpenSubKey("CurVer", false);
+        // If the Excel.Application key or its CurVer key is missing, regVer stays null.
+        regVer = Registry.ClassesRoot.OpenSubKey(@"Excel.Application\CurVer", false);
       }
       catch (Exception ex) {
         Log.AddException(@"Could not open the ClassesRoot.[Excel.Application].CurrVer key" + ex.Message, ex.StackTrace);
@@ -555,8 +554,7 @@ namespace ObroVik.XL {
     internal static RegistryKey ObdelixRegistryKey() {
       // CreateSubKey opens or creates each level under HKCU, so the path exists after this call.
       // The caller owns the returned key and must close it.
-      RegistryKey key = Registry.CurrentUser.CreateSubKey("Software").CreateSubKey("Microsoft").CreateSubKey("Office").
-        CreateSubKey("Excel").CreateSubKey("AddIns").CreateSubKey(Globals.ADXXLForm);
+      RegistryKey key = Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Office\Excel\AddIns\" + Globals.ADXXLForm);
       return key;
     }
     /// <summary>

@@ -669,7 +669,8 @@ namespace ObroVik.XL
                 // The subkey name is the type name plus the item's index in its collection, so
                 // reordering or removing items makes an item read another item's saved position;
                 // this requires Collection to be set.
-                return xlKey.CreateSubKey(this.GetType().Name + Collection.IndexOf(this).ToString());
+                using (xlKey)
+                    return xlKey.CreateSubKey(this.GetType().Name + Collection.IndexOf(this).ToString());
             }
             return null;
         }

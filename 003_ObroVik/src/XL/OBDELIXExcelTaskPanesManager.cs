@@ -566,6 +566,7 @@ namespace ObroVik.XL {
         RegistryKey regAddinKey = AddinModuleWrapper.GetRegistryKey(this.AddinModule);
         if (regAddinKey != null) {
           RegistryKey key = regAddinKey.CreateSubKey(Globals.ADXXLForm);
+          regAddinKey.Close();
           return key;
         }
       }

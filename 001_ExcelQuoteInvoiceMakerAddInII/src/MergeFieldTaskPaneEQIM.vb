@@ -331,7 +331,6 @@ Public Class MergeFieldTaskPaneEQIM
         Dim listRetVal As New List(Of String)
         Dim sNames As Excel.Names = ExcelApp.ActiveWorkbook.Names
         Dim i As Integer
-        Dim bInvalidatedByAddinUnload As Boolean
 
         If sNames.Count > 0 Then
             Dim aryAllNames As New List(Of String)
@@ -349,15 +348,14 @@ Public Class MergeFieldTaskPaneEQIM
                     If aryAllNames(i).ToString.StartsWith("ACT_", StringComparison.Ordinal) Then
                         ' RefersToRange throws when a name no longer points at a range. The catch
                         ' below deletes such names.
-                        If sNames.Item(aryAllNames(i)).RefersToRange.Address = cell.Address AndAlso sNames.Item(aryAllNames(i)).RefersToRange.Worksheet.Name = cell.Worksheet.Name Then
+                        Dim rngTarget As Excel.Range = sNames.Item(aryAllNames(i)).RefersToRange
+                        If rngTarget.Address = cell.Address AndAlso rngTarget.Worksheet.Name = cell.Worksheet.Name Then
                             listRetVal.Add(aryAllNames(i))
-                            bInvalidatedByAddinUnload = False
                         End If
                     End If
                 Catch ex As Exception
                     ' A name that cannot resolve to a range is deleted from the workbook here.
                     sNames.Item(aryAllNames(i)).Delete()
-                    bInvalidatedByAddinUnload = True
                 End Try
             Next
 

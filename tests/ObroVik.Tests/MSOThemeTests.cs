@@ -6,7 +6,7 @@ namespace ObroVik.Tests
 {
     public class MSOThemeTests
     {
-        // J21: the office 2013 "UI Theme" value 2 is Dark Gray, which picks the painter's colours.
+        // The office 2013 "UI Theme" value 2 is Dark Gray, which picks the painter's colours.
         // The container is only told of later changes, so none is needed here.
         [Fact]
         public void ThemeIndexFollowsOfficeRegistryValue()

@@ -345,7 +345,7 @@ Public Class MergeFieldTaskPaneEQIM
 
             For i = 0 To aryAllNames.Count - 1
                 Try
-                    If aryAllNames(i).ToString.StartsWith("ACT_", StringComparison.Ordinal) Then
+                    If aryAllNames(i).StartsWith("ACT_", StringComparison.Ordinal) Then
                         ' RefersToRange throws when a name no longer points at a range. The catch
                         ' below deletes such names.
                         Dim rngTarget As Excel.Range = sNames.Item(aryAllNames(i)).RefersToRange

@@ -46,17 +46,16 @@ Public Class OldIniFile
 
     Public Function GetKeyValue(ByVal section As String, ByVal key As String, ByVal defVal As String) As String
         Try
-            Dim Result As Integer
             Dim tmpStr As New StringBuilder(MAX_ENTRY)
-            Result = GetPrivateProfileString(section, key.ToLower, defVal, tmpStr, MAX_ENTRY, Filename)
+            GetPrivateProfileString(section, key.ToLower, defVal, tmpStr, MAX_ENTRY, Filename)
             ' The upper-case retry only happens when the first result is empty. A non-empty defVal
             ' is returned by the first call, so the retry is skipped.
             If tmpStr.ToString = "" Then
-                Result = GetPrivateProfileString(section, key.ToUpper, defVal, tmpStr, MAX_ENTRY, Filename)
+                GetPrivateProfileString(section, key.ToUpper, defVal, tmpStr, MAX_ENTRY, Filename)
             End If
             Return tmpStr.ToString
-        Catch generatedExceptionName As Exception
-            Throw New Exception("Unable to retrieve data from the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, generatedExceptionName)
+        Catch ex As Exception
+            Throw New Exception("Unable to retrieve data from the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, ex)
         End Try
     End Function
 
@@ -69,8 +68,8 @@ Public Class OldIniFile
             Dim Result As Integer
             Result = WritePrivateProfileString(section, key, value, Filename)
             Return (Result <> 0)
-        Catch generatedExceptionName As Exception
-            Throw New Exception("Unable to write to the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, generatedExceptionName)
+        Catch ex As Exception
+            Throw New Exception("Unable to write to the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, ex)
         End Try
     End Function
 
@@ -80,8 +79,8 @@ Public Class OldIniFile
             ' Passing Nothing as the value removes the key.
             Result = WritePrivateProfileString(section, key, Nothing, Filename)
             Return (Result <> 0)
-        Catch generatedExceptionName As Exception
-            Throw New Exception("Unable to delete a key in the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, generatedExceptionName)
+        Catch ex As Exception
+            Throw New Exception("Unable to delete a key in the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, ex)
         End Try
     End Function
 
@@ -91,8 +90,8 @@ Public Class OldIniFile
             ' Passing Nothing as the section contents removes the whole section.
             Result = WritePrivateProfileSection(section, Nothing, Filename)
             Return (Result <> 0)
-        Catch generatedExceptionName As Exception
-            Throw New Exception("Unable to delete a section in the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, generatedExceptionName)
+        Catch ex As Exception
+            Throw New Exception("Unable to delete a section in the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, ex)
         End Try
     End Function
 
@@ -107,14 +106,14 @@ Public Class OldIniFile
             Dim SecString As String = Encoding.ASCII.GetString(Temp).Trim(New Char(0) {})
             Dim SecList As String() = SecString.Split(New Char(0) {})
             Return New ArrayList(SecList)
-        Catch generatedExceptionName As Exception
-            Throw New Exception("Unable to get section names from the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, generatedExceptionName)
+        Catch ex As Exception
+            Throw New Exception("Unable to get section names from the data file" + Microsoft.VisualBasic.vbCrLf + _FileFullPath, ex)
         End Try
     End Function
 
     Public Function GetSectionKeys(ByVal SectionName As String) As ArrayList
         Dim buffer As Char() = New Char(MAX_ENTRY1) {}
-        Dim strClient As New StringBuilder
+        Dim currentKey As New StringBuilder
         Dim ParsedStringList As New StringCollection
         Dim NullcharCount As Integer = 0
         ' A Nothing key makes the call return every key in the section.
@@ -125,10 +124,10 @@ Public Class OldIniFile
         For i As Integer = 0 To Result
             If CStr(buffer(i)) <> vbNullChar Then
                 NullcharCount = 0
-                strClient.Append(buffer(i))
+                currentKey.Append(buffer(i))
             Else
-                ParsedStringList.Add(strClient.ToString)
-                strClient.Length = 0
+                ParsedStringList.Add(currentKey.ToString)
+                currentKey.Length = 0
                 NullcharCount = NullcharCount + 1
                 If NullcharCount > 1 Then
                     Exit For

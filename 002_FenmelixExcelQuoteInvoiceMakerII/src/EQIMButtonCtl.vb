@@ -14,7 +14,7 @@ Public Class EQIMButtonCtl
 
     Private _Template As String
     Private _AutoNumber As String
-    Private _UseDefaultOutput As Boolean = False
+    Private _UseDefaultFileFormat As Boolean = False
 
     Public Sub New()
         MyBase.New()
@@ -108,10 +108,10 @@ Public Class EQIMButtonCtl
     <Category("Behavior"), Description("Whether to always use Default File Format as set under Template Settings.")> _
     Public Property UseDefaultFileFormat() As Boolean
         Get
-            Return _UseDefaultOutput
+            Return _UseDefaultFileFormat
         End Get
         Set(ByVal value As Boolean)
-            _UseDefaultOutput = value
+            _UseDefaultFileFormat = value
         End Set
     End Property
 

@@ -58,10 +58,8 @@ Public Class ControlDesigner
             ' Builds a new collection on each read. The two verbs appear in the designer's menu
             ' for this control.
             Dim myVerbs As DesignerVerbCollection = New DesignerVerbCollection
-            Dim verb As DesignerVerb = New DesignerVerb("Select Template...", New EventHandler(AddressOf SelectTemplate))
-            myVerbs.Add(verb)
-            Dim verb2 As DesignerVerb = New DesignerVerb("Select AutoNumber...", New EventHandler(AddressOf SelectScheme))
-            myVerbs.Add(verb2)
+            myVerbs.Add(New DesignerVerb("Select Template...", New EventHandler(AddressOf SelectTemplate)))
+            myVerbs.Add(New DesignerVerb("Select AutoNumber...", New EventHandler(AddressOf SelectScheme)))
             Return myVerbs
         End Get
     End Property
@@ -71,8 +69,8 @@ Public Class ControlDesigner
         ' Control is the button this designer is attached to through its Designer attribute.
         Dim myButton As ExcelQuoteInvoiceMakerIIButton = Control
         Dim myFileDialog As New OpenFileDialog
-        Dim myApp As ACTFunctions.TableType
-        myApp = ACTExpoTools.ACTFunctions.GetTableTypeFromView(myButton.ACTAPPL)
+        Dim layoutType As ACTFunctions.TableType
+        layoutType = ACTExpoTools.ACTFunctions.GetTableTypeFromView(myButton.ACTAPPL)
 
         myFileDialog.Filter = "Excel Files (*.xlsx;*.xlsm)|*.xlsx;*.xlsm"
 

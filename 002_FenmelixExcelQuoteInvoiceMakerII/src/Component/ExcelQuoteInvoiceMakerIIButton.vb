@@ -172,9 +172,9 @@ Public Class ExcelQuoteInvoiceMakerIIButton
                 Try
                     ' Looks only in the Plugins folder beside the running application. A missing
                     ' file returns Nothing and is checked again on the next read.
-                    Dim ExeFi As New FileInfo(My.Application.Info.DirectoryPath & "\Plugins\" & PLUGIN_DLL)
-                    If ExeFi.Exists Then
-                        _Plugin = Assembly.LoadFrom(ExeFi.FullName)
+                    Dim pluginFile As New FileInfo(My.Application.Info.DirectoryPath & "\Plugins\" & PLUGIN_DLL)
+                    If pluginFile.Exists Then
+                        _Plugin = Assembly.LoadFrom(pluginFile.FullName)
                     End If
                     ' Via this object, we now have access to all public classes, subs, functions, properties in the plugin.
                 Catch ex As Exception

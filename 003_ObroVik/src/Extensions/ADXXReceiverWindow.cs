@@ -102,10 +102,10 @@ namespace ObroVik.Extensions
 					{
 						m.Result = receiver.Handler(m.WParam, m.LParam);
 					}
-					catch (Exception IndEx)
+					catch (Exception ex)
 					{
 						// Errors of a handler must not reach the native message loop.
-						ExceptionManager.ProcessError(IndEx, this, "ADXXReceiverWindow.WndProc");
+						ExceptionManager.ProcessError(ex, this, "ADXXReceiverWindow.WndProc");
 					}
 					return;
 				}

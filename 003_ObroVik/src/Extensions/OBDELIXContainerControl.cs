@@ -914,9 +914,9 @@ namespace ObroVik.Extensions
 				else 
 					ThemeIndex = GetUxThemeIndex();
 			}
-			catch(Exception IndEx)
+			catch(Exception ex)
 			{
-				Log.AddException(IndEx.Message, "ObdelixRefresh");
+				Log.AddException(ex.Message, "ObdelixRefresh");
 			}
 		}
 
@@ -1216,12 +1216,12 @@ namespace ObroVik.Extensions
 				}
 				base.WndProc(ref m);
 			}
-			catch (Exception IndEx)
+			catch (Exception ex)
 			{
 				// Exceptions are logged and handed to the error manager instead of escaping into
 				// the native message loop.
-				Log.AddException(IndEx.Message,"");
-				ExceptionManager.ProcessError(IndEx, this, "WndProc");
+				Log.AddException(ex.Message,"");
+				ExceptionManager.ProcessError(ex, this, "WndProc");
 			}
 		}
 
@@ -2437,7 +2437,7 @@ namespace ObroVik.Extensions
 						dragContainer.MousePassing(MouseOffset);
 				}
 			}
-			catch(Exception IndEx)
+			catch(Exception ex)
 			{
 				// A failed drag step disposes the drag container so the next mouse move starts
 				// fresh, and the exception is rethrown.
@@ -2446,7 +2446,7 @@ namespace ObroVik.Extensions
 					dragContainer.Dispose();
 					dragContainer = null;
 				}
-				throw IndEx;
+				throw ex;
 			}
 		}
 
@@ -2809,7 +2809,7 @@ namespace ObroVik.Extensions
 						result = fHighlighted;
 					else
 					{
-						if(fHighlightController.IsStoped)
+						if(fHighlightController.IsStopped)
 							result = fHighlighted && !Owner.InstanceFocused;
 						else
 							result = fHighlighted;
@@ -2886,7 +2886,7 @@ namespace ObroVik.Extensions
 		protected internal bool IsSplitButtonPresent()
 		{
 			if (fObdelixControl != null)
-				return fObdelixControl.FSplitButtonVisible;
+				return fObdelixControl.SplitButtonVisible;
 			return false;
 		}
 
@@ -3241,7 +3241,7 @@ namespace ObroVik.Extensions
 								g.Dispose();
 							}
 							break;
-						case ObdelixRefreshKind.LighReset:
+						case ObdelixRefreshKind.HighlightReset:
 							ResetHighlight(formHandle);
 							break;
 					}

@@ -225,7 +225,7 @@ namespace ObroVik.Extensions
 			get { return fAppWindowProperty.AlwaysShowHeader ? 1 : 2; }
 		}
 
-		internal bool FSplitButtonVisible
+		internal bool SplitButtonVisible
 		{
 			get { return fAppWindowProperty.SplitterButton; }
 		}

@@ -16,7 +16,7 @@ namespace ObroVik.Extensions
 	internal enum ObdelixSkinPartKind { Header }
 	internal enum ObdelixSplitMotion { traverse, frame }
 	// OR-ed with an OBDELIXWindowLayout value in one message parameter, so the bits stay above it.
-	internal enum ObdelixRefreshKind { Picture = 0x100, Caption = 0x200, LighReset = 0x400 }
+	internal enum ObdelixRefreshKind { Picture = 0x100, Caption = 0x200, HighlightReset = 0x400 }
 	// Classic, Luna and Aero are the Windows themes; the others are the office themes (2007 to 2016).
 	internal enum ThemeColorIndex { Unknown = -1, Classic, Luna_Blue, Luna_Olive, Luna_Silver, Aero, Black, White, LightGray, DarkGray, Colorful }
 
@@ -279,9 +279,9 @@ namespace ObroVik.Extensions
 						return DoWindowPosChanging(hWnd, msg, wParam, lParam);
 				}
 			}
-			catch (Exception IndEx)
+			catch (Exception ex)
 			{
-				Log.AddException(IndEx.Message, "ObdelixAppWindow.WindowProc");
+				Log.AddException(ex.Message, "ObdelixAppWindow.WindowProc");
 			}
 			return WindowsAPI.CallWindowProc(fOldWindowProc, hWnd, msg, wParam, lParam);
 		}
@@ -329,7 +329,7 @@ namespace ObroVik.Extensions
 		private Timer fTimer = null;
 		private IntPtr fFormHandle = IntPtr.Zero;
 		private int fBlinks = 0;
-		private bool fStoped = true;
+		private bool fStopped = true;
 
 		internal ObdelixHighLightController(OBDELIXContainerControl owner)
 		{
@@ -351,16 +351,16 @@ namespace ObroVik.Extensions
 			set { fFormHandle = value; }
 		}
 
-		internal bool IsStoped
+		internal bool IsStopped
 		{
-			get { return fStoped; }
+			get { return fStopped; }
 		}
 
 		internal void Initialize(ObdelixBlinkingParam param)
 		{
 			fFormHandle = param.FormHandle;
 			fBlinks = 0;
-			fStoped = false;
+			fStopped = false;
 			fOwner.Highlighted = true;
 			fTimer.Start();
 		}
@@ -371,7 +371,7 @@ namespace ObroVik.Extensions
 			if (fBlinks >= BlinkCount)
 			{
 				fTimer.Stop();
-				fStoped = true;
+				fStopped = true;
 				fOwner.Highlighted = true;
 			}
 			else

@@ -202,7 +202,7 @@ namespace ObroVik.XL
             Raise(OBDELIXBeforeCellEdit, e);
         }
 
-        internal void OnOBDELIXAfrerCellEdit(OBDELIXAfterCellEditEventArgs e)
+        internal void OnOBDELIXAfterCellEdit(OBDELIXAfterCellEditEventArgs e)
         {
             Raise(OBDELIXAfterCellEdit, e);
         }

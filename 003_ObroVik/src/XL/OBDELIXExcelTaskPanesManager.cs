@@ -604,7 +604,7 @@ namespace ObroVik.XL {
         foreach (OBDELIXExcelTaskPane taskPane in Items[i].taskPaneInstances) {
           if (taskPane != null && (IntPtr)taskPane.HostHandle == this.HostHandle) {
             using (OBDELIXAfterCellEditEventArgs args = new OBDELIXAfterCellEditEventArgs()) {
-              taskPane.OnOBDELIXAfrerCellEdit(args);
+              taskPane.OnOBDELIXAfterCellEdit(args);
             }
           }
         }

@@ -46,7 +46,7 @@ namespace ObroVik.Extensions
 		private ObdelixTaskPanePreset fPreset;
 		private OBDELIXForm fObdelixControl = null;
 		private IntPtr	fFloatingFormHandle = IntPtr.Zero;
-		private IntPtr tempFormHandle = IntPtr.Zero;
+		private IntPtr dragOverFormHandle = IntPtr.Zero;
 		private ObdelixPanePart fDragSelectedPart = null;
 		private bool fVisible = false;
 		private int fHeaderHeight;
@@ -336,15 +336,15 @@ namespace ObroVik.Extensions
 					// item maps to its form, or to the owner when the index has no item. Other
 					// parts keep the last target.
 					if (fDragSelectedPart == null)
-						tempFormHandle = IntPtr.Zero;
+						dragOverFormHandle = IntPtr.Zero;
 					else if (fDragSelectedPart is ObdelixPanePartGalleryItem)
 					{
 						int Idx = (fDragSelectedPart as ObdelixPanePartGalleryItem).IndexOf();
 						OBDELIXContainerItem ContItem = null;
 						if (GetPaneItem(Idx, ref ContItem))
-							tempFormHandle = ContItem.Param.FormHandle;
+							dragOverFormHandle = ContItem.Param.FormHandle;
 						else
-							tempFormHandle = fObdelixControl.ObdelixHandle;
+							dragOverFormHandle = fObdelixControl.ObdelixHandle;
 					}
 				}
 			}
@@ -620,8 +620,7 @@ namespace ObroVik.Extensions
 			{
 				if (fObdelixControl != null)
 				{
-					int result = fObdelixControl.UserHeight + SplitterDepth.Normal;
-					return result;
+					return fObdelixControl.UserHeight + SplitterDepth.Normal;
 				}
 				return 0;
 			}
@@ -782,14 +781,14 @@ namespace ObroVik.Extensions
 
 		internal virtual void Initialize(int ItemType, IntPtr AHostHandle)
 		{
-			officeThemeAvailable = (int)appVersion >= 12;
+			officeThemeAvailable = appVersion >= OBDELIXHostVersion.v2007;
 			fHostHandle = AHostHandle;
 			fItemType = ItemType;
 			ThisItem = null;
 			// Hosts before version 11 get the default preset with a 19-pixel header. Later ones
 			// get the XP preset with 26 pixels.
-			Preset =  ((int)appVersion < 11) ? ObdelixTaskPanePreset.tpsDefault : ObdelixTaskPanePreset.tpsXP;
-			newDesign = (int)appVersion >= 12;
+			Preset =  (appVersion < OBDELIXHostVersion.v2003) ? ObdelixTaskPanePreset.tpsDefault : ObdelixTaskPanePreset.tpsXP;
+			newDesign = appVersion >= OBDELIXHostVersion.v2007;
 			// The new design needs host version 12 or later, and also the Office 2007-plus visual
 			// style when an owner exists.
 			if((newDesign) && (fObdelixControl != null))
@@ -800,7 +799,7 @@ namespace ObroVik.Extensions
 		{
 			// Theme resources must be set up before the painter is initialized, because it reads
 			// the DPI ratio, the font and the theme index set here.
-			newDesign = officeThemeAvailable = officeVersion >= 12;
+			newDesign = officeThemeAvailable = officeVersion >= (int)OBDELIXHostVersion.v2007;
 			if((msoTheme == null) & officeThemeAvailable)
 				msoTheme = new ObdelixMSOTheme(this, (OBDELIXHostVersion)officeVersion);
 			fDPIratio = GetDPIratio();
@@ -834,9 +833,9 @@ namespace ObroVik.Extensions
 			this.fCanvasChanged = true;
 			this.fObdelixControl = owner;
 
-			fAppWindow = fAppWindow = new ObdelixAppWindow(owner, this);
+			fAppWindow = new ObdelixAppWindow(owner, this);
 
-			painter = CreatePainter((int)owner.HostVersion);
+			painter = CreatePainter(owner.HostVersion);
 
 			if(fObdelixControl != null && fObdelixControl.EnableOverDragMinimizeEvent())
 			{
@@ -900,7 +899,7 @@ namespace ObroVik.Extensions
 					// Hosts from version 15 use a medium weight for the header font, older ones
 					// bold. The absolute font height is raised to at least 11 so the caption stays
 					// readable.
-					WindowsAPI.LogFontStyles logFontStyles = ((int)appVersion < 15) ? WindowsAPI.LogFontStyles.FW_BOLD : WindowsAPI.LogFontStyles.FW_MEDIUM;
+					WindowsAPI.LogFontStyles logFontStyles = (appVersion < OBDELIXHostVersion.v2013) ? WindowsAPI.LogFontStyles.FW_BOLD : WindowsAPI.LogFontStyles.FW_MEDIUM;
 					WindowsAPI.LOGFONT logFont = WindowsAPI.GetSystemFont(WindowsAPI.NCFont.ncMenuFont, logFontStyles);
 					if(Math.Abs(logFont.lfHeight) < 11)
 						logFont.lfHeight = 11;
@@ -910,7 +909,7 @@ namespace ObroVik.Extensions
 				{
 				}
 				if(officeThemeAvailable)
-					ThemeIndex = (ThemeColorIndex) ((msoTheme != null) ? (int)msoTheme.ThemeIndex : -1);
+					ThemeIndex = (msoTheme != null) ? msoTheme.ThemeIndex : ThemeColorIndex.Unknown;
 				else 
 					ThemeIndex = GetUxThemeIndex();
 			}
@@ -929,7 +928,7 @@ namespace ObroVik.Extensions
 			// loads and the app is themed. Otherwise the result stays Classic.
 			bool needTheme = (osInfo.Version.Major == 5 && osInfo.Version.Minor >= 1) || osInfo.Version.Major > 5;
 			if(Environment.OSVersion.Platform == PlatformID.Win32NT && needTheme && ThemesAvailable())
-				hTheme = WindowsAPI.OpenThemeData(((IntPtr)fHostHandle).ToInt32(), "Window");
+				hTheme = WindowsAPI.OpenThemeData(fHostHandle.ToInt32(), "Window");
 			if (hTheme != IntPtr.Zero)
 			{
 				System.Text.StringBuilder ThemeFileName = new System.Text.StringBuilder(255);
@@ -937,28 +936,28 @@ namespace ObroVik.Extensions
 				System.Text.StringBuilder SizeBuff 		= new System.Text.StringBuilder(255);
 
 				WindowsAPI.GetCurrentThemeName(ThemeFileName, 255, ColorBuff, 255, SizeBuff, 255);
-				string SS	= ThemeFileName.ToString();
-				string SC	= ColorBuff.ToString();
-				string THFN = string.Empty;
+				string themePath	= ThemeFileName.ToString();
+				string colorName	= ColorBuff.ToString();
+				string themeFile = string.Empty;
 				if(ThemeFileName.Length > 0)
 				{
-					SS = ThemeFileName.ToString();
-					THFN= Path.GetFileName(SS).ToUpper();
+					themePath = ThemeFileName.ToString();
+					themeFile= Path.GetFileName(themePath).ToUpper();
 				}
 				if(WindowsAPI.IsThemeActive())
 				{
 					// The theme file name and colour scheme select a Luna variant. Any other Luna
 					// scheme, or an inactive theme, leaves Classic.
-					if(THFN.StartsWith("LUNA"))
+					if(themeFile.StartsWith("LUNA"))
 					{
-						if(SC.ToUpper() == "NORMALCOLOR")
+						if(colorName.ToUpper() == "NORMALCOLOR")
 							result = ThemeColorIndex.Luna_Blue;
-						else if(SC.ToUpper() == "HOMESTEAD")
+						else if(colorName.ToUpper() == "HOMESTEAD")
 							result = ThemeColorIndex.Luna_Olive;
-						else if(SC.ToUpper() == "METALLIC")
+						else if(colorName.ToUpper() == "METALLIC")
 							result = ThemeColorIndex.Luna_Silver;
 					}
-					else if(THFN.StartsWith("AERO"))
+					else if(themeFile.StartsWith("AERO"))
 						result = ThemeColorIndex.Aero;
 				}
 				WindowsAPI.CloseThemeData(hTheme);
@@ -1186,7 +1185,7 @@ namespace ObroVik.Extensions
 					m.Result = (IntPtr) 77;
 					return;
 				}
-				else if (m.Msg == Convert.ToInt32(SubclassMessages.msgContainerHideFloating))
+				else if (m.Msg == (int)SubclassMessages.msgContainerHideFloating)
 				{
 					if (m.WParam == FloatingFormHandle)
 					{
@@ -1396,7 +1395,7 @@ namespace ObroVik.Extensions
 
 		internal void GetRequiredSize(ref Size ASize)
 		{
-			Padding Margns = Padding;
+			Padding margins = Padding;
 			int SplitSpace = SplitterDepth.Normal;
 			// The splitter space depends on state. It is the normal depth, the collapsed depth
 			// when hidden, and a fixed 4 when minimized.
@@ -1420,7 +1419,7 @@ namespace ObroVik.Extensions
 						if(ContainerForm.Count <= 1)
 							ASize.Height = 0;
 						else 
-						ASize.Height = HeaderSpace + SplitSpace + Margns.Top + Margns.Bottom + 1;
+						ASize.Height = HeaderSpace + SplitSpace + margins.Top + margins.Bottom + 1;
 					}
 					else
 					{
@@ -1445,7 +1444,7 @@ namespace ObroVik.Extensions
 							ASize.Width = HeaderSpace + SplitSpace;
 							break;
 					}
-					ASize.Width += Margns.Left + Margns.Right;
+					ASize.Width += margins.Left + margins.Right;
 										break;
 				case OBDELIXWindowLayout.Right	:
 					ASize.Width = UserWidth - SplitterMove.X;
@@ -1460,7 +1459,7 @@ namespace ObroVik.Extensions
 							ASize.Width = HeaderSpace + SplitSpace;
 							break;
 					}
-					ASize.Width += Margns.Left + Margns.Right;
+					ASize.Width += margins.Left + margins.Right;
 					break;
 				case OBDELIXWindowLayout.Top	:
 					ASize.Height = UserHeight + SplitterMove.Y;
@@ -1477,7 +1476,7 @@ namespace ObroVik.Extensions
 							ASize.Height = HeaderSpace + SplitSpace;
 							break;
 					}
-					ASize.Height += Margns.Top + Margns.Bottom;
+					ASize.Height += margins.Top + margins.Bottom;
 					break;
 				case OBDELIXWindowLayout.Bottom	:
 					ASize.Height = UserHeight - SplitterMove.Y;
@@ -1493,7 +1492,7 @@ namespace ObroVik.Extensions
 							ASize.Height = HeaderSpace + SplitSpace;
 							break;
 					}
-					ASize.Height += Margns.Top + Margns.Bottom;
+					ASize.Height += margins.Top + margins.Bottom;
 					break;
 				default:
 					break;
@@ -1562,7 +1561,7 @@ namespace ObroVik.Extensions
 				// marker. When it is set, the main position is extended to include the pane. When
 				// it is not set, the app window is shrunk by the pane size instead.
 				bool mainIsVisible = ((fAppWindow.MainPos.flags & SWP_FRAMECHANGED) != 0);
-				Padding Margns = Padding;
+				Padding margins = Padding;
 				ObdelixInternalRegionState RegionState = fObdelixControl.FormRegion.State;
 				int SplitSpace = SplitterDepth.Normal;
 				if(RegionState == ObdelixInternalRegionState.ssHidden)
@@ -1584,7 +1583,7 @@ namespace ObroVik.Extensions
 				// From host version 15 on, the app window rectangle is moved past the main
 				// position and collapsed to a 1-pixel strip. Older hosts collapse it to 0. In both
 				// cases a splitter move updates the user size from the current screen size.
-				if((int)appVersion >= 15)
+				if(appVersion >= OBDELIXHostVersion.v2013)
 				{
 						switch (fObdelixControl.ObdelixLayout)
 						{
@@ -1593,7 +1592,7 @@ namespace ObroVik.Extensions
 							AppWindow.ScreenPos.cy = 1;
 							if(SplitterMove.X != 0 && !IsMinimizedState())
 							{
-								UserWidth =(ScreenPos.cx - (Margns.Left + SplitSpace));
+								UserWidth =(ScreenPos.cx - (margins.Left + SplitSpace));
 								fSplitterMove.X = 0;
 							}
 							break;
@@ -1602,7 +1601,7 @@ namespace ObroVik.Extensions
 							AppWindow.ScreenPos.cy = 1;
 							if(SplitterMove.X != 0 && !IsMinimizedState())
 							{
-								UserWidth =(ScreenPos.cx - (Margns.Right + SplitSpace));
+								UserWidth =(ScreenPos.cx - (margins.Right + SplitSpace));
 								fSplitterMove.X = 0;
 							}
 							break;
@@ -1611,7 +1610,7 @@ namespace ObroVik.Extensions
 							AppWindow.ScreenPos.cx = 1;
 							if(SplitterMove.Y != 0 && !IsMinimizedState())
 							{
-								UserHeight = ScreenPos.cy - HeaderSpace -(Margns.Top + SplitSpace);
+								UserHeight = ScreenPos.cy - HeaderSpace -(margins.Top + SplitSpace);
 								fSplitterMove.Y = 0;
 							}
 							if(EnableUserResize())
@@ -1622,7 +1621,7 @@ namespace ObroVik.Extensions
 							AppWindow.ScreenPos.cx = 1;
 							if(SplitterMove.Y != 0 && !IsMinimizedState())
 							{
-								UserHeight = ScreenPos.cy - HeaderSpace -(Margns.Bottom + SplitSpace);
+								UserHeight = ScreenPos.cy - HeaderSpace -(margins.Bottom + SplitSpace);
 								fSplitterMove.Y = 0;
 							}
 							if(EnableUserResize())
@@ -1639,7 +1638,7 @@ namespace ObroVik.Extensions
 								fAppWindow.ScreenPos.cx = 0;
 								if(SplitterMove.X != 0 && !IsMinimizedState())
 								{
-									UserWidth =(ScreenPos.cx - (Margns.Left + SplitSpace));
+									UserWidth =(ScreenPos.cx - (margins.Left + SplitSpace));
 									fSplitterMove.X = 0;
 								}
 								break;
@@ -1647,7 +1646,7 @@ namespace ObroVik.Extensions
 								fAppWindow.ScreenPos.cx = 0;
 								if(SplitterMove.X != 0 && !IsMinimizedState())
 								{
-									UserWidth =(ScreenPos.cx - (Margns.Right + SplitSpace));
+									UserWidth =(ScreenPos.cx - (margins.Right + SplitSpace));
 									fSplitterMove.X = 0;
 								}
 								break;
@@ -1656,7 +1655,7 @@ namespace ObroVik.Extensions
 								fAppWindow.ScreenPos.cy = 0;
 								if(SplitterMove.Y != 0 && !IsMinimizedState())
 								{
-									UserHeight = ScreenPos.cy - HeaderSpace -(Margns.Top + SplitSpace);
+									UserHeight = ScreenPos.cy - HeaderSpace -(margins.Top + SplitSpace);
 									fSplitterMove.Y = 0;
 								}
 								if(EnableUserResize())
@@ -1666,7 +1665,7 @@ namespace ObroVik.Extensions
 								fAppWindow.ScreenPos.cy = 0;
 								if(SplitterMove.Y != 0 && !IsMinimizedState())
 								{
-									UserHeight = ScreenPos.cy - HeaderSpace -(Margns.Bottom + SplitSpace);
+									UserHeight = ScreenPos.cy - HeaderSpace -(margins.Bottom + SplitSpace);
 									fSplitterMove.Y = 0;
 								}
 								if(EnableUserResize())
@@ -1684,7 +1683,7 @@ namespace ObroVik.Extensions
 							{
 								if (IsHeaderPresent())
 								{
-									ScreenPos.cy = HeaderSpace+SplitSpace+Margns.Top + Margns.Bottom + 1;
+									ScreenPos.cy = HeaderSpace+SplitSpace+margins.Top + margins.Bottom + 1;
 									AppWindow.ScreenPos.y += ScreenPos.cy;
 									AppWindow.ScreenPos.cy -= ScreenPos.cy;
 							}
@@ -1732,7 +1731,7 @@ namespace ObroVik.Extensions
 									ScreenPos.cx = HeaderSpace + SplitSpace;
 									break;
 							}
-							ScreenPos.cx += Margns.Left + Margns.Right;
+							ScreenPos.cx += margins.Left + margins.Right;
 							// Convert.ToByte of the flag gives 0 or 1. The app window is offset
 							// and shrunk by the pane size only when the main window is not marked
 							// visible.
@@ -1763,7 +1762,7 @@ namespace ObroVik.Extensions
 									ScreenPos.cx = HeaderSpace + SplitSpace;
 									break;
 							}
-							ScreenPos.cx += Margns.Left + Margns.Right;
+							ScreenPos.cx += margins.Left + margins.Right;
 							// The right-hand pane is anchored to the right edge of the main window
 							// after its final width, including margins, is known.
 							ScreenPos.x = fAppWindow.MainPos.x + fAppWindow.MainPos.cx - ScreenPos.cx;
@@ -1803,7 +1802,7 @@ namespace ObroVik.Extensions
 									ScreenPos.cy = HeaderSpace + SplitSpace;
 									break;
 							}
-							ScreenPos.cy += Margns.Top + Margns.Bottom;
+							ScreenPos.cy += margins.Top + margins.Bottom;
 							AppWindow.ScreenPos.y += ScreenPos.cy * Convert.ToByte(!mainIsVisible);
 							AppWindow.ScreenPos.cy -= ScreenPos.cy * Convert.ToByte(!mainIsVisible);
 							break;
@@ -1833,7 +1832,7 @@ namespace ObroVik.Extensions
 									ScreenPos.cy = HeaderSpace + SplitSpace;
 									break;
 							}
-							ScreenPos.cy += Margns.Top + Margns.Bottom;
+							ScreenPos.cy += margins.Top + margins.Bottom;
 							ScreenPos.y = fAppWindow.MainPos.y + fAppWindow.MainPos.cy - ScreenPos.cy;
 							AppWindow.ScreenPos.cy -= ScreenPos.cy * Convert.ToByte(!mainIsVisible);
 							break;
@@ -1887,14 +1886,14 @@ namespace ObroVik.Extensions
 		#region OBDELIXContainerControl: Event handlers
 
 
-		/// <param name="async">
+		/// <param name="synchronous">
 		///		A value of True indicates the refresh is performed immediately (synchronous).
 		///		A value of False indicates the refresh is performed on a separate UI thread without blocking the caller (asynchronous)
 		/// </param>
-		protected internal void Repaint(bool async) 
+		protected internal void Repaint(bool synchronous) 
 		{
 			// True sends WM_PAINT and waits for it to be handled. False only posts it.
-			if (async)
+			if (synchronous)
 				WindowsAPI.SendMessage(Handle, WindowsAPI.WM_PAINT, IntPtr.Zero, IntPtr.Zero);
 			else
 				WindowsAPI.PostMessage(Handle, WindowsAPI.WM_PAINT, IntPtr.Zero, IntPtr.Zero);
@@ -2117,7 +2116,7 @@ namespace ObroVik.Extensions
 			ObdelixDragOverMinimizedParams dragOverParams;
 			dragOverParams = new ObdelixDragOverMinimizedParams();
 			
-			if (tempFormHandle != IntPtr.Zero)
+			if (dragOverFormHandle != IntPtr.Zero)
 			{
 				dragOverParams.KeyState = grfKeyState;
 				// pt is passed as a single 64-bit value. Bits 16 to 31 become the first argument
@@ -2311,17 +2310,17 @@ namespace ObroVik.Extensions
 			ObdelixDragOverMinimizedParams dragOverParams;
 			dragOverParams = new ObdelixDragOverMinimizedParams();
 
-			if (tempFormHandle != IntPtr.Zero)
+			if (dragOverFormHandle != IntPtr.Zero)
 			{
 				dragOverParams.KeyState = e.KeyState;
 				dragOverParams.pt = WindowsAPI.GetApiPoint(e.X , e.Y);
 				// WinForms wraps the OLE data object twice. Two private innerData fields are read
 				// through reflection to reach the COM object, which is needed to pass an IUnknown
 				// to the hosted form.
-				object object1 = e.Data.GetType().InvokeMember("innerData", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | 
+				object innerWrapper = e.Data.GetType().InvokeMember("innerData", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | 
 					System.Reflection.BindingFlags.GetField, null, e.Data, null);							
-				object innerData = object1.GetType().InvokeMember("innerData", System.Reflection.BindingFlags.Instance | 
-					System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.GetField, null, object1, null);
+				object innerData = innerWrapper.GetType().InvokeMember("innerData", System.Reflection.BindingFlags.Instance | 
+					System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.GetField, null, innerWrapper, null);
 				dragOverParams.DataObject = Marshal.GetIUnknownForObject(innerData);
 				dragOverParams.Effect = (int)DragDropEffects.Move;
 				e.Effect = DragDropEffects.Move;
@@ -2338,7 +2337,7 @@ namespace ObroVik.Extensions
 						// Only a form replying 0x4D may change the effect or ask to expand. On
 						// expand, the part under the cursor is selected and its item is floated
 						// while the drag continues.
-						if (SubclassMessages.msgDragOverMinimized.SendMessage(tempFormHandle, IntPtr.Zero, param) == (IntPtr)0x4D)
+						if (SubclassMessages.msgDragOverMinimized.SendMessage(dragOverFormHandle, IntPtr.Zero, param) == (IntPtr)0x4D)
 						{
 							dragOverParams = (ObdelixDragOverMinimizedParams)Marshal.PtrToStructure(param, typeof(ObdelixDragOverMinimizedParams));
 							e.Effect = (DragDropEffects)dragOverParams.Effect;
@@ -2475,7 +2474,7 @@ namespace ObroVik.Extensions
 			CanvasChanged(); 
 			ThemeRefresh ();
 			Painter.ResetSkin();
-			if ((int)appVersion >= 14 && fAppWindow != null)	fAppWindow.ObdelixRefresh();
+			if (appVersion >= OBDELIXHostVersion.v2010 && fAppWindow != null)	fAppWindow.ObdelixRefresh();
 			if(Visible)
 				Invalidate(true);
 			// The theme is refreshed before the background is read, because BackColor comes from
@@ -2634,7 +2633,7 @@ namespace ObroVik.Extensions
 					result = FLayout != OBDELIXWindowLayout.Client && fObdelixControl.IsRegionStateAllowed(ObdelixInternalRegionState.ssNormal);
 					if (!result)
 						if (fContainer != null) 
-							if(fContainer.ExistAllowedRegionState(1)) 
+							if(fContainer.ExistAllowedRegionState((int)ObdelixInternalRegionState.ssNormal)) 
 								result = true;
 				}
 				else
@@ -2723,7 +2722,7 @@ namespace ObroVik.Extensions
 		internal bool IsActiveItem(OBDELIXContainerItem item)
 		{
 			if(item != null && FloatingFormHandle != IntPtr.Zero)
-				return (IntPtr)item.Param.FormHandle == FloatingFormHandle;
+				return item.Param.FormHandle == FloatingFormHandle;
 			return false;
 		}
 		/// <summary>
@@ -2782,7 +2781,7 @@ namespace ObroVik.Extensions
 		internal bool IsItemHighlight(OBDELIXContainerItem item)
 		{
 			if(item != null && fHighlightController != null )
-				return (IntPtr)item.Param.FormHandle == fHighlightController.FormHandle && fHighlighted;
+				return item.Param.FormHandle == fHighlightController.FormHandle && fHighlighted;
 			return false;
 		}
 		/// <summary>
@@ -2864,8 +2863,7 @@ namespace ObroVik.Extensions
 			{
 				// The header appears only once the container holds at least the owner's minimum
 				// number of forms.
-				bool result = fContainer.Count >= fObdelixControl.MinFormOnContainerWhenShowHeader;
-				return result;
+				return fContainer.Count >= fObdelixControl.MinFormOnContainerWhenShowHeader;
 			}
 			return false;
 		}
@@ -3001,8 +2999,7 @@ namespace ObroVik.Extensions
 				OBDELIXContainerItem Item = null;
 				if(GetPaneItem(index, ref Item))
 				{
-					string s = Item.Param.Caption;
-					WindowsAPI.TextExtent(s, g, Font, out result);
+					WindowsAPI.TextExtent(Item.Param.Caption, g, Font, out result);
 					
 				}
 				else
@@ -3038,7 +3035,7 @@ namespace ObroVik.Extensions
 		/// <returns></returns>
 		internal virtual ObdelixSplitMotion GetSplitMotion()
 		{
-			return (int)appVersion >= 15? ObdelixSplitMotion.frame: ObdelixSplitMotion.traverse;
+			return appVersion >= OBDELIXHostVersion.v2013? ObdelixSplitMotion.frame: ObdelixSplitMotion.traverse;
 		}
 		/// <summary>
 		/// Get the clip area
@@ -3053,9 +3050,7 @@ namespace ObroVik.Extensions
 				int r = (int)WindowsAPI.SendMessage(fAppWindow.Handle, (int)SubclassMessages.msgGetAppWindowPos, IntPtr.Zero, wndParam);
 				if(r == 0x4D)
 				{
-					WindowsAPI.WINDOWPOS wPos;
-					wPos = new WindowsAPI.WINDOWPOS();
-					wPos = (WindowsAPI.WINDOWPOS)Marshal.PtrToStructure(wndParam, typeof(WindowsAPI.WINDOWPOS));
+					WindowsAPI.WINDOWPOS wPos = (WindowsAPI.WINDOWPOS)Marshal.PtrToStructure(wndParam, typeof(WindowsAPI.WINDOWPOS));
 					result.X = wPos.x;
 					result.Y = wPos.y;
 					result.Width = wPos.cx;
@@ -3159,8 +3154,7 @@ namespace ObroVik.Extensions
 
 		internal bool ConnectController()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		internal void DisconnectController()

@@ -28,7 +28,7 @@ namespace ObroVik.Extensions
 		internal override void Initialize(int ItemType, IntPtr AHostHandle)
 		{
 			base.Initialize(ItemType, AHostHandle);
-			fIsReadingPaneLayout = ItemType == 10;
+			fIsReadingPaneLayout = ItemType == (int)ObdelixItemType.OlReadingPane;
 			if (AppVersion >= OBDELIXHostVersion.v2013)
 				newDesign = true;
 			fIsInspector = false;
@@ -88,7 +88,7 @@ namespace ObroVik.Extensions
 		{
 			// Host version 16 and above use the 2016 painter; exactly v2013 uses the 2013 painter;
 			// everything else the classic one.
-			if (hostVersion >= 16)
+			if (hostVersion >= (int)OBDELIXHostVersion.v2016)
 				return new SkinPainterOL2016(this);
 			else
 				if (hostVersion == (int)OBDELIXHostVersion.v2013)
@@ -589,31 +589,31 @@ namespace ObroVik.Extensions
 			get
 			{
 				// Zero means no version-specific height applied; the base value is then used.
-				int ALeft = 0;
+				int height = 0;
 				bool isDockLayout = IsDockLayout();
 				bool isMinimizedState = IsMinimizedState();
-				int Left_H;
+				int minimizedHeight;
 				switch (AppVersion)
 				{
 					case OBDELIXHostVersion.v2007:
 						if (isDockLayout)
 						{
 							if (NewDesign)
-								ALeft = (int)Math.Round(28.0 * DPIratio);
+								height = (int)Math.Round(28.0 * DPIratio);
 							if (isMinimizedState)
 							{
 								// Minimized docked panes use a fixed size scaled by DPI. Example:
 								// horizontal layout at DPIratio 1.5 gives round(70 * 1.5) = 105.
-								Left_H = (int)PaneLayout == (int)ObdelixPaneLayout.plHorizontal ? 70 : 42;
-								ALeft = (int)Math.Round(Left_H * DPIratio);
+								minimizedHeight = PaneLayout == ObdelixPaneLayout.plHorizontal ? 70 : 42;
+								height = (int)Math.Round(minimizedHeight * DPIratio);
 							}
 						}
 						break;
 					case OBDELIXHostVersion.v2010:
 						if (isDockLayout && isMinimizedState)
 						{
-							Left_H = (int)PaneLayout == (int)ObdelixPaneLayout.plHorizontal ? 66 : 26;
-							ALeft = (int)Math.Round(Left_H * DPIratio);
+							minimizedHeight = PaneLayout == ObdelixPaneLayout.plHorizontal ? 66 : 26;
+							height = (int)Math.Round(minimizedHeight * DPIratio);
 						}
 						break;
 					case OBDELIXHostVersion.v2013:
@@ -622,18 +622,18 @@ namespace ObroVik.Extensions
 						// older than v2013 in default from using the new header height.
 						if ((AppVersion >= OBDELIXHostVersion.v2013))
 						{
-							ALeft = (int)Math.Round(23.0 * DPIratio);
+							height = (int)Math.Round(23.0 * DPIratio);
 							if (isDockLayout && isMinimizedState)
 							{
-								Left_H = (int)PaneLayout == (int)ObdelixPaneLayout.plHorizontal ? 72 : 24;
-								ALeft = (int)Math.Round(Left_H * DPIratio);
+								minimizedHeight = PaneLayout == ObdelixPaneLayout.plHorizontal ? 72 : 24;
+								height = (int)Math.Round(minimizedHeight * DPIratio);
 							}
 						}
 						break;
 				}
-				if (ALeft <= 0)
-					ALeft = base.HeaderHeight;
-				return ALeft;
+				if (height <= 0)
+					height = base.HeaderHeight;
+				return height;
 			}
 			set
 			{
@@ -834,7 +834,7 @@ namespace ObroVik.Extensions
 			int deltaV = 0;
 			bool isVertical = false;
 			bool isHorizontal = false;
-			if (((int)AppVersion >= (int)OBDELIXHostVersion.v2010) && (AppWindow != null))
+			if ((AppVersion >= OBDELIXHostVersion.v2010) && (AppWindow != null))
 			{
 				if (ItemType == 7)
 					return;
@@ -941,15 +941,15 @@ namespace ObroVik.Extensions
 		{
 			if (m.Msg == (int)WindowsAPI.WM.WINDOWPOSCHANGING)
 			{
-				WindowsAPI.WINDOWPOS windows = ObdelixMarshal.PtrToWINDOWPOS(m.LParam);
-				bool getposFlag = (windows.flags & (int)WindowsAPI.SWP.SWP_SHOWWINDOW) > 0;
+				WindowsAPI.WINDOWPOS windowPos = ObdelixMarshal.PtrToWINDOWPOS(m.LParam);
+				bool showing = (windowPos.flags & (int)WindowsAPI.SWP.SWP_SHOWWINDOW) > 0;
 				// In v2010, a show request arriving while the owner is hidden has its show flag
 				// stripped and written back to the message, so the pane stays hidden until the
 				// owner is visible.
-				if (getposFlag && Owner != null && Owner.HostVersion == (int)OBDELIXHostVersion.v2010 && !Owner.Visible)
+				if (showing && Owner != null && Owner.HostVersion == (int)OBDELIXHostVersion.v2010 && !Owner.Visible)
 				{
-					windows.flags = windows.flags & ~(int)WindowsAPI.SWP.SWP_SHOWWINDOW;
-					System.Runtime.InteropServices.Marshal.StructureToPtr(windows, m.LParam, false);
+					windowPos.flags = windowPos.flags & ~(int)WindowsAPI.SWP.SWP_SHOWWINDOW;
+					System.Runtime.InteropServices.Marshal.StructureToPtr(windowPos, m.LParam, false);
 				}
 			}
 			base.WndProc(ref m);

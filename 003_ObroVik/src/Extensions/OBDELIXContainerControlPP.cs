@@ -28,8 +28,8 @@ namespace ObroVik.Extensions {
     internal override SkinPainter CreatePainter(int hostVersion) {
       // 16 and above uses the 2016 skin, 15 uses the 2013 skin, and lower versions use the classic
       // painter.
-      return (hostVersion >= 16) ? new SkinPainterPP2016(this) :
-        (hostVersion == 15) ? new SkinPainterPP2013(this) : new SkinPainterPP(this);
+      return (hostVersion >= (int)OBDELIXHostVersion.v2016) ? new SkinPainterPP2016(this) :
+        (hostVersion == (int)OBDELIXHostVersion.v2013) ? new SkinPainterPP2013(this) : new SkinPainterPP(this);
     }
     #endregion
 

@@ -32,8 +32,8 @@ namespace ObroVik.Extensions {
     }
 
     internal override SkinPainter CreatePainter(int hostVersion) {
-      return (hostVersion >= 16) ? new SkinPainterWD2016(this) :
-        (hostVersion == 15) ? new SkinPainterWD2013(this) : new SkinPainterWD(this);
+      return (hostVersion >= (int)OBDELIXHostVersion.v2016) ? new SkinPainterWD2016(this) :
+        (hostVersion == (int)OBDELIXHostVersion.v2013) ? new SkinPainterWD2013(this) : new SkinPainterWD(this);
     }
     #endregion
 
@@ -90,10 +90,10 @@ namespace ObroVik.Extensions {
       try {
         if (m.Msg == WindowsAPI.WM_WINDOWPOSCHANGING) {
           WindowsAPI.WINDOWPOS windowPos = ObdelixMarshal.PtrToWINDOWPOS(m.LParam);
-          bool isSetSHOW_WINDOW = (windowPos.flags & WindowsAPI.SWP_SHOWWINDOW) > 0;
+          bool showWindow = (windowPos.flags & WindowsAPI.SWP_SHOWWINDOW) > 0;
           // In host version 14 a show request is stripped while the owner form is hidden. This
           // keeps the pane from appearing ahead of its owner.
-          if (isSetSHOW_WINDOW && this.Owner.HostVersion == 14) {
+          if (showWindow && this.Owner.HostVersion == (int)OBDELIXHostVersion.v2010) {
             if (!this.Owner.Visible) {
               Log.AddMessage("EXCLUDE SWP_SHOWWINDOW");
               windowPos.flags &= ~WindowsAPI.SWP_SHOWWINDOW;

@@ -32,8 +32,8 @@ namespace ObroVik.Extensions {
     /// falls back to the classic painter.
     /// </summary>
     internal override SkinPainter CreatePainter(int hostVersion) {
-      return (hostVersion >= 16) ? new SkinPainterXL2016(this) :
-        (hostVersion == 15) ? new SkinPainterXL2013(this) : new SkinPainterXL(this);
+      return (hostVersion >= (int)OBDELIXHostVersion.v2016) ? new SkinPainterXL2016(this) :
+        (hostVersion == (int)OBDELIXHostVersion.v2013) ? new SkinPainterXL2013(this) : new SkinPainterXL(this);
     }
     #endregion
 

@@ -75,8 +75,7 @@ namespace ObroVik.Extensions
 
 		internal void DoMouseDown(MouseButtons b, Point pt)
 		{
-			Rectangle r = WindowsAPI.GetWindowRect(fOwner.Handle);
-			fWindowOrigin = r.Location;
+			fWindowOrigin = WindowsAPI.GetWindowRect(fOwner.Handle).Location;
 			fStartPos = ToScreen(pt);
 			fLastPos = fStartPos;
 			fTracking = true;

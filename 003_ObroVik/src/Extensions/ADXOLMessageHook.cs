@@ -112,7 +112,7 @@ namespace ObroVik.Extensions
 		{
 			//	Explorer dimmersions has changed
 			bool fixIntResource = this.HostVersion == OBDELIXHostVersion.v2010;
-			if ((int)this.HostVersion >= 15)
+			if (this.HostVersion >= OBDELIXHostVersion.v2013)
 				fixIntResource = this.currentView == 138;
 			if (fixIntResource)
 			{
@@ -285,9 +285,9 @@ namespace ObroVik.Extensions
 						// showing or hiding.
 						if (!this.fParent.UpdateWindowParams(this.mainHandle, msg.hWnd, ref wPos))
 						{
-							bool retFirst = ((wPos.flags & WindowsAPI.SWP_SHOWWINDOW) > 0);
-							bool retSecond = ((wPos.flags & WindowsAPI.SWP_HIDEWINDOW) > 0);
-							if (retFirst || retSecond)
+							bool showing = ((wPos.flags & WindowsAPI.SWP_SHOWWINDOW) > 0);
+							bool hiding = ((wPos.flags & WindowsAPI.SWP_HIDEWINDOW) > 0);
+							if (showing || hiding)
 							{
 								//	Backstage is showing or hiding
 								string sClassName = WindowsAPI.GetClassName(msg.hWnd);
@@ -295,10 +295,10 @@ namespace ObroVik.Extensions
 								{
 									// wParam 1 means backstage shown and 0 means hidden; both go
 									// out under the same message.
-									if (retFirst)
+									if (showing)
 										WatchEngineMessages.msgBackStageShow.PostMessage(this.fParent.ReceiverHandle,
 											WindowsAPI.GetParent(msg.hWnd), (IntPtr)1);
-									if (retSecond)
+									if (hiding)
 										WatchEngineMessages.msgBackStageShow.PostMessage(this.fParent.ReceiverHandle,
 											WindowsAPI.GetParent(msg.hWnd), IntPtr.Zero);
 								}

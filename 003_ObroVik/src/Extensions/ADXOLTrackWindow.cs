@@ -53,11 +53,11 @@ namespace ObroVik.Extensions
       return null;
     }
 
-    internal void InitHost(IntPtr hostHande)
+    internal void InitHost(IntPtr hostHandle)
     {
-      TrackMainWindow window = FindWindow(hostHande);
+      TrackMainWindow window = FindWindow(hostHandle);
       if (window == null)
-        SubclassMessages.msgObdelixManagerCommand.PostMessage(ADXOLHook.Instance.ReceiverHandle, (IntPtr)CommandInitHost, hostHande);
+        SubclassMessages.msgObdelixManagerCommand.PostMessage(ADXOLHook.Instance.ReceiverHandle, (IntPtr)CommandInitHost, hostHandle);
       else
         window.InitTrackWindows(false);
     }
@@ -169,20 +169,20 @@ namespace ObroVik.Extensions
       TrackMainWindow window = FindWindow(handle);
       if (window != null)
       {
-        TrackMainWindow window2 = null;
+        TrackMainWindow removedWindow = null;
         // A new list is built and then swapped in, instead of calling Remove, so the list is never
         // changed while the loop is iterating over it.
-        List<TrackMainWindow> Forms2 = new List<TrackMainWindow>();
+        List<TrackMainWindow> remainingWindows = new List<TrackMainWindow>();
         foreach (TrackMainWindow window1 in windows)
           if (window1.MainHandle != handle)
-            Forms2.Add(window1);
+            remainingWindows.Add(window1);
           else
-            window2 = window1;
+            removedWindow = window1;
 
-        windows = Forms2;
+        windows = remainingWindows;
 
-        if (window2 != null)
-          window2.Dispose();
+        if (removedWindow != null)
+          removedWindow.Dispose();
       }
       else
         if (WindowsAPI.GetParent(handle) != IntPtr.Zero)
@@ -258,7 +258,7 @@ namespace ObroVik.Extensions
       
       if (track != null)
         track.UpdateParams(ref wPos);
-      else if (((int)wPos.flags & Constants.SWP_SHOWWINDOW) > 0) // #79
+      else if ((wPos.flags & Constants.SWP_SHOWWINDOW) > 0) // #79
         track = TryAddTrack(handle, ref wPos);
 
       return (track != null);

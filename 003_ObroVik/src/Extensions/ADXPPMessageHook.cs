@@ -9,7 +9,7 @@ namespace ObroVik.Extensions
 		/// Unused here; the indexer returns a single shared AuditKey that is overwritten on every
 		/// read.
 		/// </summary>
-		public const Int32 HightKey = 0xff;
+		public const Int32 HighKey = 0xff;
 
 		private OL.AuditKey auditKey;
 
@@ -137,12 +137,12 @@ namespace ObroVik.Extensions
 						(this.fParent.HostVersion == OBDELIXHostVersion.v2010))
 					{
 						string className;
-						if (WindowsAPI.GetClassName(msg.hWnd) == "NetUIHWND")
+						if (WindowsAPI.GetClassName(msg.hWnd) == XLAPIWindows.CLASS_NETUIHWND)
 						{
 							className = WindowsAPI.GetClassName(WindowsAPI.GetParent(msg.hWnd));
 							// Focus is leaving the ribbon pane; if it had been taken from a form,
 							// focus goes back to that form.
-							if (className == "NUIPane")
+							if (className == XLAPIWindows.CLASS_NUIPANE)
 							{
 								this.fParent.MenuActive = false;
 								if (Utils.IsObdelixFormHandle(this.LastFocus, ref ptrOBDELIXForm))
@@ -151,11 +151,11 @@ namespace ObroVik.Extensions
 						}
 						else
 						{
-							if (WindowsAPI.GetClassName(msg.wParam) == "NetUIHWND")
+							if (WindowsAPI.GetClassName(msg.wParam) == XLAPIWindows.CLASS_NETUIHWND)
 							{
 								className = WindowsAPI.GetClassName(
 									WindowsAPI.GetParent(msg.wParam));
-								if (className == "NUIPane")
+								if (className == XLAPIWindows.CLASS_NUIPANE)
 								{
 									this.fParent.MenuActive = true;
 									// Remembers the window that lost focus to the ribbon so focus

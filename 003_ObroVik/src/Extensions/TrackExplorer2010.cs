@@ -42,7 +42,7 @@ namespace ObroVik.Extensions
 			if (this.readingPane == null)
 			{
 				//	"rctrl_renwnd32"
-				aTrackHandle = Utils.FindAnyChildWindow(this.MainHandle, String.Empty, "rctrl_renwnd32", false);
+				aTrackHandle = Utils.FindAnyChildWindow(this.MainHandle, String.Empty, XLAPIWindows.CLASS_RCTRLRENWND, false);
 				if (aTrackHandle != IntPtr.Zero)
 				{
 					wPos.flags = 0;
@@ -79,7 +79,7 @@ namespace ObroVik.Extensions
 		{
 			TrackWindow RetVal = null;
 			String sClassName = WindowsAPI.GetClassName(trackHandle);
-			if (sClassName == "rctrl_renwnd32")
+			if (sClassName == XLAPIWindows.CLASS_RCTRLRENWND)
 			{
 				// Only a reading pane that is a direct child of the explorer window is tracked;
 				// nested windows of the same class are skipped.

@@ -29,7 +29,7 @@ namespace ObroVik.Extensions
 		{
 			if (this.inspectorWindow == null)
 			{
-				IntPtr aInspectorHandle = Utils.FindAnyChildWindow(this.MainHandle, String.Empty, "AfxWndW", false);
+				IntPtr aInspectorHandle = Utils.FindAnyChildWindow(this.MainHandle, String.Empty, XLAPIWindows.CLASS_AFXWNDW, false);
 				if (aInspectorHandle != IntPtr.Zero)
 				{
 					// Skips a handle that is already tracked, so the same window is never added

@@ -158,13 +158,13 @@ namespace ObroVik.Extensions
 			updating = true;
 			try
 			{
-				bool retFirst = ((wPos.flags & WindowsAPI.SWP_NOMOVE) == 0);
-				bool retSecond = ((wPos.flags & WindowsAPI.SWP_NOSIZE) == 0);
+				bool moving = ((wPos.flags & WindowsAPI.SWP_NOMOVE) == 0);
+				bool sizing = ((wPos.flags & WindowsAPI.SWP_NOSIZE) == 0);
 				if ((wPos.flags & WindowsAPI.SWP_SHOWWINDOW) > 0)
 					Visible = true;
 				if ((wPos.flags & WindowsAPI.SWP_HIDEWINDOW) > 0)
 					Visible = false;
-				if (retFirst || retSecond)
+				if (moving || sizing)
 				{
 					// A move message goes out when x or y changes.
 					if ((position.x != wPos.x) || (position.y != wPos.y))

@@ -151,7 +151,7 @@ namespace ObroVik.Extensions
           if (!Utils.IsObdelixFormHandle(ActiveFocus, ref res))
             fParent.FocusedForm = IntPtr.Zero;
           else
-            fParent.FocusedForm = (IntPtr)res;
+            fParent.FocusedForm = res;
           break;
 
         case Constants.WM_KILLFOCUS:
@@ -181,7 +181,7 @@ namespace ObroVik.Extensions
           if (!Utils.IsObdelixFormHandle(message.wParam, ref res))
             fParent.FocusedForm = IntPtr.Zero;
           else
-            fParent.FocusedForm = (IntPtr)res;
+            fParent.FocusedForm = res;
 
           break;
 
@@ -194,7 +194,7 @@ namespace ObroVik.Extensions
               // produced for some of Excel Forms owners (see bug #466) is lost in debugs
               // that is why there is no case WM_CLOSE and the code below has been added.
               if (WindowsAPI.GetClassName(message.hWnd) == XLAPIWindows.CLASS_OPUSAPP && ((int)message.wParam) == 2) // mso button is pressed
-                fParent.MenuActive = true; // this flag will be reset by the next 533 message
+                fParent.MenuActive = true; // this flag will be reset by the next WM_CAPTURECHANGED message
           break;
 
         case WM_CAPTURECHANGED:

@@ -83,7 +83,7 @@ namespace ObroVik.Extensions
         case WM_IME_KEYDOWN:
           // Keyboard messages from WM_KEYFIRST through WM_DEADCHAR that are pending for the form
           // control are pre-processed before the subclass removes itself.
-          bool res = WindowsAPI.PreProcessMessages(hwnd, Constants.WM_KEYFIRST, WM_DEADCHAR);
+          WindowsAPI.PreProcessMessages(hwnd, Constants.WM_KEYFIRST, WM_DEADCHAR);
           //------- removing the handler of wndproc processings for the added control
           wndProcHandler.Dispose();
           wndProcHandler = null;
@@ -289,26 +289,25 @@ namespace ObroVik.Extensions
                 if (WindowsAPI.GetClassName(parent) == XLAPIWindows.CLASS_EXCEL2)
                 {
                   var lParam = (int)msg.lParam;
-                  int uiWidth = (int)(lParam & 0xFFFF);
+                  int width = lParam & 0xFFFF;
                   // The low word is the width and the high word is the height; for lParam
                   // 0x012C0190 this gives width 400 and height 300. The mask drops bit 31, so the
                   // shifted height is never negative.
-                  int uiHeight = (int)((lParam & 0x7FFF0000) >> 16);
+                  int height = (lParam & 0x7FFF0000) >> 16;
                   Rectangle bounds = WindowsAPI.GetWindowRect(parent);
                   // The refresh is requested only when the command bar's new client size differs
                   // from its parent's window rectangle.
-                  if (bounds.Width != uiWidth || bounds.Height != uiHeight)
+                  if (bounds.Width != width || bounds.Height != height)
                   {
                     string sCaption = WindowsAPI.GetWindowText(msg.hWnd);
                     if (sCaption != "Status Bar" && sCaption != "Ribbon" && sCaption.Trim() != String.Empty)
                     {
-                      var handle = msg.hWnd;
                       // The receiver is looked up on the desktop by caption for each message, so a
                       // missing receiver simply skips the post.
                       var receiver = Utils.FindAnyChildWindow(WindowsAPI.GetDesktopWindow(), Utils.OBDELIXXlReceiverWindowCaption, String.Empty, false);
 
                       if (receiver != IntPtr.Zero) // post a command to request OBDELIX to refresh its form state
-                        SubclassMessages.msgObdelixCommand.PostMessage(receiver, (IntPtr)CommandRefreshFormState, handle);
+                        SubclassMessages.msgObdelixCommand.PostMessage(receiver, (IntPtr)CommandRefreshFormState, msg.hWnd);
                     }
                   }
                 }
@@ -335,7 +334,7 @@ namespace ObroVik.Extensions
               // produced for some of Excel Forms owners (see bug #466) is lost in debugs
               // that is why there is no case WM_CLOSE and the code below has been added.
               if (WindowsAPI.GetClassName(msg.hWnd) == XLAPIWindows.CLASS_XLMAIN && ((int)msg.wParam) == 2) // mso button is pressed
-                fParent.MenuActive = true; // this flag will be reset by the next 533 message
+                fParent.MenuActive = true; // this flag will be reset by the next WM_CAPTURECHANGED message
             }
           break;
 
@@ -357,7 +356,7 @@ namespace ObroVik.Extensions
           if (!Utils.IsObdelixFormHandle(ActiveFocus, ref res))
             fParent.FocusedForm = IntPtr.Zero;
           else
-            fParent.FocusedForm = (IntPtr)res;
+            fParent.FocusedForm = res;
 
           str = WindowsAPI.GetClassName(msg.hWnd);
           // fEditMode keeps BeforeCellEdit from firing again on each focus change while an edit is
@@ -385,7 +384,7 @@ namespace ObroVik.Extensions
                 // still visible.
                 if (Utils.IsObdelixFormHandle(LastFocus, ref res)) // #638: when overlays are used
                   if (WindowsAPI.IsWindowVisible(LastFocus))
-                    WindowsAPI.PostMessage((IntPtr)res, (int)SubclassMessages.msgObdelixCommand, (IntPtr)CommandControlKeyPress, LastFocus);
+                    WindowsAPI.PostMessage(res, (int)SubclassMessages.msgObdelixCommand, (IntPtr)CommandControlKeyPress, LastFocus);
               }
             }
             else if (WindowsAPI.GetClassName(msg.wParam) == XLAPIWindows.CLASS_NETUIHWND)
@@ -404,7 +403,7 @@ namespace ObroVik.Extensions
           if (!Utils.IsObdelixFormHandle(msg.wParam, ref res))
             fParent.FocusedForm = IntPtr.Zero;
           else
-            fParent.FocusedForm = (IntPtr)res;
+            fParent.FocusedForm = res;
 
           str = WindowsAPI.GetClassName(msg.wParam);
           // This compares against the class of the window gaining focus, read into str above; str
@@ -437,9 +436,9 @@ namespace ObroVik.Extensions
             // The low word of WM_ACTIVATE's wParam is the activation state and the high word is
             // the minimized flag; the branch runs only when the window is activated and not
             // minimized.
-            int res1 = wParam & 0xFFFF;
-            int res2 = wParam >> 16;
-            if (res1 != 0 && res2 == 0)
+            int activation = wParam & 0xFFFF;
+            int minimized = wParam >> 16;
+            if (activation != 0 && minimized == 0)
             {
               if (ActiveControl != IntPtr.Zero)
               {
@@ -478,7 +477,7 @@ namespace ObroVik.Extensions
         case WM_PARENTNOTIFY:
           // For WM_PARENTNOTIFY, the low word of wParam carries the child event, so it is
           // truncated to short before being compared with the mouse-button messages.
-          switch ((short)(int)(IntPtr)msg.wParam)
+          switch ((short)(int)msg.wParam)
           {
             case Constants.WM_LBUTTONDOWN:
             case WM_MBUTTONDOWN:

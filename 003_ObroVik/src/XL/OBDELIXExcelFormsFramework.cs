@@ -327,9 +327,9 @@ namespace ObroVik.XL
             { fAction = value; }
         }
 
-        internal OBDELIXKeyFilterEventArgs(OBDELIXKeyInfo keyEventArgs)
+        internal OBDELIXKeyFilterEventArgs(OBDELIXKeyInfo keyInfo)
         {
-            fKeyParam = keyEventArgs;
+            fKeyParam = keyInfo;
             fAction = OBDELIXKeyFilterAction.SendToTaskPane;
         }
         void IDisposable.Dispose()
@@ -620,8 +620,7 @@ namespace ObroVik.XL
                 if (!FormsManager.IsMDI && taskPaneInstances.Count > 0)
                     throw (new System.Exception("An instance of OBDELIXExcelTaskPane already exists."));
 
-                OBDELIXExcelTaskPane ret = FormsManager.CreateTaskPaneInstance(this);
-                return ret;
+                return FormsManager.CreateTaskPaneInstance(this);
             }
             catch (System.Exception err)
             {
@@ -909,18 +908,16 @@ namespace ObroVik.XL
         /// </summary>
         internal OBDELIXExcelTaskPane FindForm(ExcelContextArgs args)
         {
-            OBDELIXExcelTaskPane fResult = null;
-
             if (taskPaneInstances.Count > 0)
             {
-                foreach (OBDELIXExcelTaskPane fe in taskPaneInstances)
+                foreach (OBDELIXExcelTaskPane pane in taskPaneInstances)
                 {
-                    if ((System.IntPtr)fe.HostHandle == args.HostHandle)
-                        return fe;
+                    if (pane.HostHandle == args.HostHandle)
+                        return pane;
                 }
             }
 
-            return fResult;
+            return null;
         }
 
         /// <summary>
@@ -1279,15 +1276,13 @@ namespace ObroVik.XL
                 else
                     curHandle = FormsManager.HostHandle;
 
-                OBDELIXExcelTaskPane retPane = null;
-
                 foreach (OBDELIXExcelTaskPane pane in taskPaneInstances)
                 {
                     if (pane.HostHandle == curHandle)
                         return pane;
                 }
 
-                return retPane;
+                return null;
 
             }
         }

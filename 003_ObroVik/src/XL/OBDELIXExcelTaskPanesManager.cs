@@ -207,7 +207,7 @@ namespace ObroVik.XL {
         if (excelApp == null) {
           if (this.AddinModule != null) {
             int hostType = Convert.ToInt32(owner.GetType().InvokeMember("HostType", BindingFlags.GetProperty, null, owner, new object[]{}));
-            if (hostType == 1 /*HostType.ExcelApplication*/)
+            if (hostType == (int)OBDELIXAddinHostType.ExcelApplication)
               excelApp = owner.GetType().InvokeMember("HostApplication", BindingFlags.GetProperty, null, owner, new object[]{});
           }
         }
@@ -291,10 +291,10 @@ namespace ObroVik.XL {
     private bool CheckSheetWindow(IntPtr appWindow) {
       if (ExcelVersion >= OBDELIXExcelVersion.v2013) {
         IntPtr sheetWindow = IntPtr.Zero;
-        if (WindowsAPI.GetClassName(appWindow) == "EXCEL7")
+        if (WindowsAPI.GetClassName(appWindow) == XLAPIWindows.CLASS_EXCEL7)
           sheetWindow = appWindow;
         else
-          sheetWindow = Utils.FindChildWindow(appWindow, String.Empty, "EXCEL7", string.Empty, false);
+          sheetWindow = Utils.FindChildWindow(appWindow, String.Empty, XLAPIWindows.CLASS_EXCEL7, string.Empty, false);
         if (sheetWindow != IntPtr.Zero)
           return WindowsAPI.IsWindowVisible(sheetWindow);
       }
@@ -316,14 +316,13 @@ namespace ObroVik.XL {
       }
     }
     internal OBDELIXExcelTaskPane FindFormByHandle(IntPtr formHandle) {
-      OBDELIXExcelTaskPane form = null;
       for (int i = 0; i < this.Items.Count; i++) {
         foreach (OBDELIXExcelTaskPane ExcelTaskPane in this.Items[i].taskPaneInstances) {
           if (ExcelTaskPane.Handle == formHandle)
             return ExcelTaskPane;
         }
       }
-      return form;
+      return null;
     }
     internal IntPtr OnRegionCloseButtonClick(IntPtr formHandle, IntPtr param) {
       OBDELIXExcelTaskPane form = FindFormByHandle(formHandle);
@@ -341,8 +340,7 @@ namespace ObroVik.XL {
           if (OBDELIXCloseButtonClickArgs.CloseForm)
             form.Hide();
           if (OBDELIXCloseButtonClickArgs.DisableItem) {
-            OBDELIXExcelTaskPanesCollectionItem Item = form.Item;
-            Item.Enabled = false;
+            form.Item.Enabled = false;
           }
         }
       }
@@ -360,7 +358,7 @@ namespace ObroVik.XL {
         regVer = Registry.ClassesRoot.OpenSubKey(@"Excel.Application\CurVer", false);
       }
       catch (Exception ex) {
-        Log.AddException(@"Could not open the ClassesRoot.[Excel.Application].CurrVer key" + ex.Message, ex.StackTrace);
+        Log.AddException(@"Could not open the ClassesRoot.[Excel.Application].CurVer key" + ex.Message, ex.StackTrace);
       }
 
       if (regVer != null) {
@@ -386,7 +384,7 @@ namespace ObroVik.XL {
         regVer.Close();
       }
       else {
-        Log.AddWarning(@"ClassesRoot.[Excel.Application].CurrVer is null");
+        Log.AddWarning(@"ClassesRoot.[Excel.Application].CurVer is null");
       }
     }
     private void SetExcelVersion() {
@@ -394,7 +392,7 @@ namespace ObroVik.XL {
       try {
         if(ExcelApplication != null) {
           try {
-            string asmName = Path.GetFileName(WindowsAPI.GetModuleFileName(IntPtr.Zero));
+            string exeName = Path.GetFileName(WindowsAPI.GetModuleFileName(IntPtr.Zero));
             hostVersion = Convert.ToString(ExcelApplication.GetType().InvokeMember("Version", 
               BindingFlags.GetProperty, null, ExcelApplication, new object[]{}, 
               System.Globalization.CultureInfo.CurrentUICulture));
@@ -417,7 +415,7 @@ namespace ObroVik.XL {
                 _excelVersion = OBDELIXExcelVersion.v2016;
             }
             // A module file name of et.exe overrides whatever the Version string gave.
-            if (asmName == "et.exe")
+            if (exeName == "et.exe")
               _excelVersion = OBDELIXExcelVersion.v2007WPS;
           }
           catch(Exception) {}
@@ -495,8 +493,7 @@ namespace ObroVik.XL {
       // Matches only when every bit of AllowedDropPosition is set in the item's flags, so a single
       // flag value checks one side.
       if ((Item.AllowedDropPositions & AllowedDropPosition) == AllowedDropPosition) {
-        OBDELIXWindowLayout l = GetOBDELIXWindowLayout(AllowedDropPosition);
-        if (l == WindowLayout)
+        if (GetOBDELIXWindowLayout(AllowedDropPosition) == WindowLayout)
           return true;
       }
       return false;
@@ -536,7 +533,6 @@ namespace ObroVik.XL {
       throw new Exception("GetPosition: The OBDELIXExcelTaskPanePosition is not found.");
     }
     internal int GetPositionSize(OBDELIXExcelTaskPanePosition Position) {
-      int regSize = 0;
       RegistryKey key = null;
       try {
         string positionKey = OBDELIXExcelTaskPane.GetPositionKey(Position);
@@ -544,7 +540,7 @@ namespace ObroVik.XL {
         
         // Returns 0 when the size value is absent. The key is always closed, even when the read
         // throws.
-        return Utils.RegGetValue(key, positionKey + OBDELIXForm.SizeKeyValue, regSize);
+        return Utils.RegGetValue(key, positionKey + OBDELIXForm.SizeKeyValue, 0);
       }
       finally {
         if (key != null)
@@ -554,8 +550,7 @@ namespace ObroVik.XL {
     internal static RegistryKey ObdelixRegistryKey() {
       // CreateSubKey opens or creates each level under HKCU, so the path exists after this call.
       // The caller owns the returned key and must close it.
-      RegistryKey key = Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Office\Excel\AddIns\" + Globals.ADXXLForm);
-      return key;
+      return Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Office\Excel\AddIns\" + Globals.ADXXLForm);
     }
     /// <summary>
     /// Returns null when there is no add-in module or it has no registry key. The caller must close
@@ -591,7 +586,7 @@ namespace ObroVik.XL {
         foreach (OBDELIXExcelTaskPane taskPane in Items[i].taskPaneInstances) {
           // Only panes hosted in the current HostHandle window receive the cell-edit notification.
           // Panes in other Excel windows are skipped.
-          if (taskPane != null && (IntPtr)taskPane.HostHandle == this.HostHandle) {
+          if (taskPane != null && taskPane.HostHandle == this.HostHandle) {
             using (OBDELIXBeforeCellEditEventArgs args = new OBDELIXBeforeCellEditEventArgs()) {
               taskPane.OnOBDELIXBeforeCellEdit(args);
             }
@@ -602,7 +597,7 @@ namespace ObroVik.XL {
     internal void DoAfterCellEdit() {
       for (int i = 0; i < Items.Count; i++) {
         foreach (OBDELIXExcelTaskPane taskPane in Items[i].taskPaneInstances) {
-          if (taskPane != null && (IntPtr)taskPane.HostHandle == this.HostHandle) {
+          if (taskPane != null && taskPane.HostHandle == this.HostHandle) {
             using (OBDELIXAfterCellEditEventArgs args = new OBDELIXAfterCellEditEventArgs()) {
               taskPane.OnOBDELIXAfterCellEdit(args);
             }
@@ -642,18 +637,18 @@ namespace ObroVik.XL {
       }
     }
     internal void ProcessExcelWindows() {
-      uint intCurrentpId = 0;
-      uint appPId = WindowsAPI.GetCurrentProcessId();
+      uint windowProcessId = 0;
+      uint processId = WindowsAPI.GetCurrentProcessId();
 
       // Enumerates the top-level windows and shows panes only in XLMAIN windows owned by this
       // process. Other Excel instances are ignored.
-      IntPtr intAppHandle = WindowsAPI.GetWindow(WindowsAPI.GetDesktopWindow(), WindowsAPI.GW_CHILD);
-      while(intAppHandle != IntPtr.Zero) {
-        WindowsAPI.GetWindowThreadProcessId(intAppHandle, out intCurrentpId );
-        if(WindowsAPI.GetClassName(intAppHandle) == "XLMAIN" && appPId == intCurrentpId) {
-          DoShowAllForms(intAppHandle);
+      IntPtr appHandle = WindowsAPI.GetWindow(WindowsAPI.GetDesktopWindow(), WindowsAPI.GW_CHILD);
+      while(appHandle != IntPtr.Zero) {
+        WindowsAPI.GetWindowThreadProcessId(appHandle, out windowProcessId );
+        if(WindowsAPI.GetClassName(appHandle) == XLAPIWindows.CLASS_XLMAIN && processId == windowProcessId) {
+          DoShowAllForms(appHandle);
         }
-        intAppHandle = WindowsAPI.GetWindow(intAppHandle, WindowsAPI.GW_HWNDNEXT);
+        appHandle = WindowsAPI.GetWindow(appHandle, WindowsAPI.GW_HWNDNEXT);
       }
     }
     internal void DoAddinInitialize(object sender, EventArgs ea) {
@@ -702,7 +697,7 @@ namespace ObroVik.XL {
         _excelHook.BeforeCellEdit += new ObdelixXLCellEventHandler(DoBeforeCellEdit);
         _excelHook.AfterCellEdit += new ObdelixXLCellEventHandler(DoAfterCellEdit);
 
-        excelApplicationConnector = new ConnectionPointConnector(this.excelApplicationEvents, this.ExcelApplication, new Guid("00024413-0000-0000-C000-000000000046"));
+        excelApplicationConnector = new ConnectionPointConnector(this.excelApplicationEvents, this.ExcelApplication, typeof(IOBDELIXExcelAppEvents).GUID);
 
         // This runs last, so panes are shown only once the hook, the receiver messages and the
         // Excel event connection are in place.
@@ -782,12 +777,12 @@ namespace ObroVik.XL {
       if (Item == null || CallingAssembly == null)
         return null;
 
-      object Instans = CallingAssembly.CreateInstance(Item.AssemblyTaskPaneClassName);
-      if (Instans == null)
+      object instance = CallingAssembly.CreateInstance(Item.AssemblyTaskPaneClassName);
+      if (instance == null)
         return null;
 
-      if (Instans is OBDELIXExcelTaskPane)
-        return Instans as OBDELIXExcelTaskPane;
+      if (instance is OBDELIXExcelTaskPane)
+        return instance as OBDELIXExcelTaskPane;
       else 
         return null;
     }
@@ -827,8 +822,7 @@ namespace ObroVik.XL {
             // The mouse check keeps the redraw out of a drag or resize.
             if (parentSize.Width != szChildren.Width || parentSize.Height != szChildren.Height)
                 if (WindowsAPI.IsWindowVisible(lParam) && parentSize.Width > 0 && parentSize.Height > 0) {
-                    var mbs = Control.MouseButtons;
-                    if (mbs == MouseButtons.None) {
+                    if (Control.MouseButtons == MouseButtons.None) {
                         WindowsAPI.RefreshWindowThroughDistortion(WindowsAPI.GetMainHandle(lParam));
                     }
                 }
@@ -876,13 +870,13 @@ namespace ObroVik.XL {
     private void HideAllForms(IntPtr excelHandle) {
       // The hide message goes first to the XLDESK child and then, if one exists, to its EXCEL7
       // child.
-      IntPtr appWindow = Utils.FindAnyChildWindow(excelHandle, String.Empty, "XLDESK", false);
+      IntPtr deskWindow = Utils.FindAnyChildWindow(excelHandle, String.Empty, XLAPIWindows.CLASS_XLDESK, false);
 
-      if (appWindow != IntPtr.Zero) {
-        SubclassMessages.msgHideAllRegionForms.SendMessage(appWindow, IntPtr.Zero, IntPtr.Zero);
-        IntPtr mdiClientWindow = Utils.FindAnyChildWindow(appWindow, String.Empty, "EXCEL7", false);
-        if (mdiClientWindow != IntPtr.Zero)
-          SubclassMessages.msgHideAllRegionForms.SendMessage(mdiClientWindow, IntPtr.Zero, IntPtr.Zero);
+      if (deskWindow != IntPtr.Zero) {
+        SubclassMessages.msgHideAllRegionForms.SendMessage(deskWindow, IntPtr.Zero, IntPtr.Zero);
+        IntPtr sheetWindow = Utils.FindAnyChildWindow(deskWindow, String.Empty, XLAPIWindows.CLASS_EXCEL7, false);
+        if (sheetWindow != IntPtr.Zero)
+          SubclassMessages.msgHideAllRegionForms.SendMessage(sheetWindow, IntPtr.Zero, IntPtr.Zero);
       }
 
 
@@ -971,7 +965,7 @@ namespace ObroVik.XL {
               throw new Exception("Can not initialize owner to null");
             }
             addinModuleConnector = new ConnectionPointConnector(this.addinModuleEvents,
-              this.owner, new Guid("441D6D15-71C6-43f7-89AF-B56EA1516DAE"));
+              this.owner, typeof(IOBDELIXAddinModuleEvents).GUID);
           }
           else {
             throw new Exception("Effort set initialized owner");

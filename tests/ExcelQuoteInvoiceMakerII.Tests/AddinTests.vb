@@ -14,6 +14,9 @@ Public Module AddinHost
     Public HostWindow As Form
 
     Public Function Connect() As AddinModule
+        ' The first window would otherwise install Windows Forms' context on the runner's pool thread,
+        ' where xunit's continuations wait for a message loop that never runs.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Dim app As New Excel.Application
         app.Workbooks.Add()
         Dim addin As New AddinModule
